@@ -7,6 +7,10 @@ Public Class Driver
     Private Const FTDESCRIPTION_STRING As String = "F45xx Safe Air Tester"
     Private Const NUM_TESTS_TIMEOUT_MS As Integer = 50
     Private Const PURGE_GAP_TIME_MS As Integer = 3
+    ''' <summary>
+    ''' The Location that GetTestValues leaves when the stored test cannot be read.
+    ''' </summary>
+    Private Const FW_ERROR_STRING As String = "Firmware error"
 
     ''' <summary>
     ''' Each value is the rate in bits per second and is passed unchanged to SetBaudRate in

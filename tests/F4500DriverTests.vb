@@ -165,4 +165,28 @@ Public Class F4500DriverTests
         Assert.All(errors, Sub(message) Assert.Equal("USB comms error - invalid after repeated attempts", message))
     End Sub
 
+    <Fact>
+    Public Sub UploadsADisplayProgram()
+        Dim unit As Driver = OpenF4500("lcd 2A")
+        Dim program(599) As Byte
+        Assert.True(unit.LCDStartProgram())
+        Assert.True(unit.LCDDoProgram(program, 600, 600))
+        Assert.True(unit.LCDEndProgram())
+        unit.Close()
+        Assert.Equal({Frame(&H2A), "11 FF", "11 FF", "11 5A"}, Sent().Take(4).Select(Function(m) If(m.StartsWith("11"), m.Substring(0, 5), m)))
+    End Sub
+
+    <Fact>
+    Public Sub UpgradesTheFirmware()
+        Dim unit As Driver = OpenF4500("loader 1B 1B 06 01 1B 15 1B 1B")
+        Dim record() As Byte = Text.Encoding.ASCII.GetBytes(":0300300002337A1E" & vbCrLf)
+        Dim last() As Byte = Text.Encoding.ASCII.GetBytes(":00000001FF" & vbCrLf)
+        Assert.True(unit.EnterFWUpgradeMode(record.Length + last.Length, 5000))
+        Assert.True(unit.ProgramBytes(record, record.Length, 2000))
+        Assert.True(unit.ProgramBytes(last, last.Length, 2000))
+        Assert.Equal(Driver.FW_LOAD_ERRORS.ERROR_OK, unit.CheckFWUpgradeResult(2000))
+        unit.Close()
+        Assert.Equal("3A 06 06 1B 06 1B 30 30 30 30 30 30 32 30 0A", Sent()(0))
+    End Sub
+
 End Class

@@ -240,4 +240,64 @@ Public Class F5EDriverTests
         Assert.All(errors, Sub(message) Assert.Equal("USB comms error - invalid after repeated attempts", message))
     End Sub
 
+    <Fact>
+    Public Sub UploadsADisplayProgram()
+        Dim unit As Driver = OpenF6000("02 = 04 00", "lcd 26")
+        Dim program(299) As Byte
+        unit.ReadHWVersion()
+        Assert.True(unit.LCDStartProgram())
+        Assert.True(unit.LCDDoProgram(program, 300, 300))
+        Assert.True(unit.LCDEndProgram())
+        unit.Close()
+        Assert.Equal({Frame(&H26), "11 FF", "11 2D", String.Join(" ", Enumerable.Repeat("1B", 55))}, Sent().Skip(1).Select(Function(m) If(m.StartsWith("11"), m.Substring(0, 5), m)))
+    End Sub
+
+    <Fact>
+    Public Sub LCDEndProgramFailsWithNoUploadUnderWay()
+        Dim unit As Driver = OpenF6000("02 = 04 00", "lcd 26")
+        unit.ReadHWVersion()
+        Assert.False(unit.LCDEndProgram())
+        unit.Close()
+    End Sub
+
+    <Fact>
+    Public Sub UpgradesTheFirmwareOnPrompts()
+        Dim unit As Driver = OpenF6000("loader 1B 1B 06 1B 1B 15 1B 1B 2B")
+        Dim record() As Byte = Text.Encoding.ASCII.GetBytes(":0300300002337A1E" & vbCrLf & New String(ChrW(0), 4))
+        Assert.True(unit.EnterFWUpgradeMode(record.Length, 5000))
+        Assert.True(unit.ProgramBytes(record, record.Length, 2000))
+        Assert.Equal(Driver.FW_LOAD_ERRORS.ERROR_OK, unit.CheckFWUpgradeResult(2000))
+        unit.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ReportsAFirmwareRecordWithABadChecksum()
+        Dim unit As Driver = OpenF6000("loader 1B 1B 06 1B 02 15 1B 1B")
+        Dim record() As Byte = Text.Encoding.ASCII.GetBytes(":0300300002337A1F" & vbCrLf)
+        Assert.True(unit.EnterFWUpgradeMode(record.Length, 5000))
+        Assert.True(unit.ProgramBytes(record, record.Length, 2000))
+        Assert.Equal(Driver.FW_LOAD_ERRORS.ERROR_CHECKSUM, unit.CheckFWUpgradeResult(2000))
+        unit.Close()
+    End Sub
+
+    <Fact>
+    Public Sub GetCO2CalRecordsFailsWhenTheUnitGivesNoReply()
+        Dim unit As Driver = OpenF6000()
+        Dim found As Integer = -1, dates(9) As Date, readings(9), calValues(9), testCounts(9) As Integer
+        Assert.False(unit.GetCO2CalRecords(found, dates, readings, calValues, testCounts))
+        Assert.Equal(-1, found)
+        unit.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ReadsTheCO2CalRecordsWithTestCountsFromFirmware119()
+        Dim unit As Driver = OpenF6000("01 = 01 14", "3F = 02 03 05 1A 09 1E 00 01 92 01 90 0C 04 06 1A 0A 00 0F 01 8E 01 90 03" & String.Concat(Enumerable.Repeat(" 00", 88)))
+        Assert.Equal(120, unit.ReadFWVersion())
+        Dim found As Integer, dates(9) As Date, readings(9), calValues(9), testCounts(9) As Integer
+        Assert.True(unit.GetCO2CalRecords(found, dates, readings, calValues, testCounts))
+        Assert.Equal(New Date(2026, 6, 4, 10, 0, 15), dates(1))
+        Assert.Equal({398, 400, 12, 3}, {readings(1), calValues(1), testCounts(0), testCounts(1)})
+        unit.Close()
+    End Sub
+
 End Class

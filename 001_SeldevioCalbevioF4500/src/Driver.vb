@@ -307,6 +307,8 @@ Public Class Driver
                             End If
                         End While
 
+                        ' No '=' before the deadline leaves the size message unanswered.
+                        withinLimits = m_fwRetries
                         If m_fwRetries Then
                             ' '+' and '_' are removed before the tail is compared, as in
                             ' CheckFWUpgradeResult and ProgramBytes.

@@ -471,6 +471,8 @@ Public Class Driver
                             End If
                         Loop
 
+                        ' No '=' before the deadline leaves the START block unanswered.
+                        retOK = gotResp
                         If gotResp Then
 
                             'Strip out the "+" and "_" symbols from the answerstring leaving the actual data
@@ -486,7 +488,7 @@ Public Class Driver
                             retOK = (theLastChars(0) = ChrW(ACK) AndAlso theLastChars(1) = ChrW(0) AndAlso theLastChars(2) = ChrW(ACK) AndAlso theLastChars(3) = "="c)
                             ' Leaves the outer loop even when the tail check fails, so a wrong
                             ' tail is final. Without '=' the inner wait only ended because the
-                            ' deadline passed, so the outer loop ends too.
+                            ' deadline passed, so the outer loop ends too, with False.
                             Exit Do
                         End If
                     End If
@@ -1422,8 +1424,8 @@ Public Class Driver
     Public Function GetCO2CalRecords(ByRef numFound As Integer, ByRef DateTimes() As Date, ByRef Readings() As Integer, ByRef CalVals() As Integer, ByRef TestsSinceLastCal() As Integer) As Boolean
 
         ' Byte 2 is the record count, and records follow from index 3. A record is 10 bytes: day,
-        ' month, year − 2000, hour, minute, second, 16-bit reading, 16-bit cal value. Above
-        ' firmware 126 it is 11 bytes, with a one-byte test count. 103 = 3 + 10 × 10 and 113 = 3 +
+        ' month, year − 2000, hour, minute, second, 16-bit reading, 16-bit cal value. From
+        ' firmware 1.19 (119) it is 11 bytes, with a one-byte test count. 103 = 3 + 10 × 10 and 113 = 3 +
         ' 10 × 11, so one reply carries up to ten records.
         Dim xByteBufferRead(112) As Byte      'Response from F5E
 
@@ -1436,8 +1438,8 @@ Public Class Driver
 
         Dim dt As DateTime = DateTime.MinValue
 
-        ' The threshold here is 126, unlike the 124 used by the sensor and test readers.
-        If f5ESWVersion > 126 Then
+        ' The threshold here is 119, unlike the 124 used by the sensor and test readers.
+        If f5ESWVersion >= 119 Then
             numBytes = 113  'Size of response is bigger as it contains the 'tests since last cal' (1.19+)
         End If
 
@@ -1464,7 +1466,7 @@ Public Class Driver
                 End Try
                 reading = CType(xByteBufferRead(idx) * 256, Integer) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
                 cal_val = CType(xByteBufferRead(idx) * 256, Integer) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-                If f5ESWVersion > 126 Then
+                If f5ESWVersion >= 119 Then
                     testCount = xByteBufferRead(idx) : idx += 1
                     TestsSinceLastCal(i) = testCount
                 Else
@@ -1478,7 +1480,7 @@ Public Class Driver
 
         End If
 
-        Return True
+        Return retOK
 
     End Function
 
@@ -2646,6 +2648,7 @@ Public Class Driver
             'HW Revision 4.0 , strange LCD Programmer behaviour
             System.Threading.Thread.Sleep(100)
             retOK = Me.theInstance.SetBaudRate(FTDI232Driver.BAUD_RATE.FT_BAUD_115200)
+            retOK = False
 
             For i = 0 To 54
                 xByteBufferWrite(i) = &H1B
@@ -2787,7 +2790,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_SW_VER, xByteBufferRead, Nothing, 50, 3)
         If retOK Then
 
-            ' major × 100 + minor: bytes 1 and 24 give 124. The thresholds 120, 124 and 126 used
+            ' major × 100 + minor: bytes 1 and 24 give 124. The thresholds 119, 120 and 124 used
             ' elsewhere compare against this form.
             theSWVer = (CType(xByteBufferRead(2), Integer) * 100) + CType(xByteBufferRead(3), Integer)
 

@@ -14,9 +14,10 @@ Public Class MainForm
     Public ReadOnly F4500Driver As New Seldevio.Calbevio.F4500.Driver()
 
     ''' <summary>
-    ''' The test on show, boxed so that the grid's edits reach it, and the file it came from.
+    ''' The test on show and the file it came from. It is boxed so that the grid's edits reach it,
+    ''' and held as a ValueType, not an Object, so that Visual Basic hands on the box, not a copy.
     ''' </summary>
-    Public Test As Object
+    Public Test As ValueType
     Private mTestFile As String
 
     Public ReadOnly Diagnostics As New ToolStripMenuItem("Diagnostics") With {.CheckOnClick = True}
@@ -142,7 +143,7 @@ Public Class MainForm
     ''' Saves the test on show, with the certificate details entered in the grid, into folder.
     ''' </summary>
     Public Function SaveTest(ByVal folder As String) As Boolean
-        Dim shown As TestData = CType(Test, TestData)
+        Dim shown As TestData = DirectCast(Test, TestData)
         Dim saved As Boolean = shown.Save(folder, IO.Path.GetFileName(mTestFile), shown.DeviceIsF6000, shown.DeviceIsF4500)
         Status.Text = If(saved, "Saved in " & folder, shown.ReasonFileImported)
         Return saved

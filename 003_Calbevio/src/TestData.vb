@@ -968,7 +968,7 @@ Public Structure TestData
                 If f6000 Then
                     scaledValue = CSng(CDec(m_COReading) * 10D)
                     scaledShort = CUShort(Fix(scaledValue))
-                    valueString = scaledShort.ToString("000")
+                    valueString = scaledShort.ToString("00000")
                     writer.WriteLine(valueString)
                 ElseIf f4500 Then
                     scaledValue = m_COReading

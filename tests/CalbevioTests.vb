@@ -139,7 +139,7 @@ Public Class CalbevioTests
         Assert.Equal({"Pass", "Pass", "500ppm (500ml per m3) max", "20 - 22% by volume", "Must be at least 5°C below ambient"},
                      {test.CalibrationPassFailString, test.OxygenStandardPassFail, test.CO2Notes, test.OxygenNotes, test.DewPointNotes})
         Assert.Equal(New Size(240, 45), test.Logo.Size)
-        Assert.Equal(Color.FromArgb(255, 255, 255), test.Logo.GetPixel(239, 44))
+        Assert.Equal({Color.FromArgb(255, 255, 255), Color.FromArgb(0, 0, 0)}, {test.Logo.GetPixel(0, 10), test.Logo.GetPixel(1, 10)})
 
         Dim lines() As String = File.ReadAllLines(fileName)
         lines(21) = "00999"

@@ -187,6 +187,14 @@ Public Class F4500DriverTests
         Assert.Equal(Driver.FW_LOAD_ERRORS.ERROR_OK, unit.CheckFWUpgradeResult(2000))
         unit.Close()
         Assert.Equal("3A 06 06 1B 06 1B 30 30 30 30 30 30 32 30 0A", Sent()(0))
+        Assert.False(unit.ProgramBytes(record, record.Length, 2000))
+    End Sub
+
+    <Fact>
+    Public Sub FirmwareUpgradeFailsWhenTheSizeIsNotAnsweredInTime()
+        Dim unit As Driver = OpenF4500("loader 1B 1B 06 01 1B 15 1B 1B")
+        Assert.False(unit.EnterFWUpgradeMode(100, 5))
+        unit.Close()
     End Sub
 
 End Class

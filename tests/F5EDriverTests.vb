@@ -265,8 +265,17 @@ Public Class F5EDriverTests
         Dim unit As Driver = OpenF6000("loader 1B 1B 06 1B 1B 15 1B 1B 2B")
         Dim record() As Byte = Text.Encoding.ASCII.GetBytes(":0300300002337A1E" & vbCrLf & New String(ChrW(0), 4))
         Assert.True(unit.EnterFWUpgradeMode(record.Length, 5000))
+        Assert.False(unit.ProgramBytes(record, record.Length, 0))
         Assert.True(unit.ProgramBytes(record, record.Length, 2000))
         Assert.Equal(Driver.FW_LOAD_ERRORS.ERROR_OK, unit.CheckFWUpgradeResult(2000))
+        unit.Close()
+        Assert.False(unit.ProgramBytes(record, record.Length, 2000))
+    End Sub
+
+    <Fact>
+    Public Sub FirmwareUpgradeFailsWhenTheStartIsNotAnsweredInTime()
+        Dim unit As Driver = OpenF6000("loader 1B 1B 06 1B 02 15 1B 1B")
+        Assert.False(unit.EnterFWUpgradeMode(100, 5))
         unit.Close()
     End Sub
 

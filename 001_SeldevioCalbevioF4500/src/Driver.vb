@@ -285,7 +285,7 @@ Public Class Driver
                 If m_ftdiD2XX.GetCTS() Then
 
                     'need to clear the buffer of all the incoming data from the serial port
-                    m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.PURGE_TX)
+                    m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.RX)
 
                     withinLimits = m_ftdiD2XX.WriteBytes(aBuffOut, 15)
 
@@ -426,12 +426,12 @@ Public Class Driver
 
         serialNumber = serialNumber.TrimEnd(New Char() {CType(vbNullChar, Char)})
 
-        withinLimits = True
+        withinLimits = False
         If ((m_ftdiD2XX.IsOpen()) AndAlso Not (bytes Is Nothing)) Then
             'this is executed only if we are in the bootloader and certain parameters were passed
             If m_FwUpgradeStage = 1 Then
                 'need to clear the buffer of all the incoming data from the serial port
-                m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.PURGE_TX)
+                m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.RX)
                 lineReceived = False
                 data = ""
 
@@ -442,7 +442,7 @@ Public Class Driver
                     Thread.Sleep(10)
 
                     'need to clear the buffer of all the incoming data from the serial port
-                    m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.PURGE_TX)
+                    m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.RX)
 
                     withinLimits = m_ftdiD2XX.WriteBytes(bytes, numBytes)
 
@@ -1475,7 +1475,8 @@ Public Class Driver
         For index As Integer = 0 To 1004
             bufTx(index) = &H1B
         Next
-        m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.PURGE_TX)
+        ' The last display packet's ACK is still unread, so incoming data is cleared first.
+        m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.RX)
         m_ftdiD2XX.WriteBytes(bufTx, 1005)
         System.Threading.Thread.Sleep(500)
         If (m_ftdiD2XX.NumInBytes() = 0) Then
@@ -1917,7 +1918,7 @@ Public Class Driver
     ''' Shared by all Driver instances in the process. It holds the USB serial numbers currently
     ''' opened, so BuildDeviceNames leaves them out and two instances do not list the same unit.
     ''' </summary>
-    Private Shared FTDevNumbers As New ArrayList(1)
+    Private Shared FTDevNumbers As ArrayList = ArrayList.Synchronized(New ArrayList(1))
 
     ''' <summary>
     ''' ASCII control codes used to frame commands and replies.

@@ -218,7 +218,7 @@ Public Class Driver
     Private m_serial As String = ""
 
     'Devices currently opened by any driver instance
-    Private Shared theOpenDevices As ArrayList = New ArrayList(1)
+    Private Shared theOpenDevices As ArrayList = ArrayList.Synchronized(New ArrayList(1))
 
     ''' <summary>
     ''' Number of F5E devices that the driver has located via Enumerate command
@@ -601,7 +601,7 @@ Public Class Driver
 
         ' Sends one firmware chunk and requires the loader to echo it back. Chunks may carry
         ' trailing NUL padding, which is left out of the comparison but still sent.
-        Dim retOK As Boolean = True
+        Dim retOK As Boolean = theInstance.IsOpen
         Dim xByteBufferRead(499) As Byte
 
         ' One deadline for waiting for the prompt, the write and the echo together.
@@ -645,6 +645,8 @@ Public Class Driver
                             End If
                         Loop
 
+                        ' No '+' before the deadline leaves the chunk unsent.
+                        retOK = gotResp
                         'If we got the relevant response from the F5E then send next chunk
                         If gotResp Then
                             'Purge the RX buffer prior to sending
@@ -693,6 +695,8 @@ Public Class Driver
 
                     gotResp = False
                     byteResponse = ""
+                    ' Stays False when CTS does not rise before the deadline.
+                    retOK = False
 
                     ' Mode 2: the loader paces chunks with CTS instead of a prompt.
                     Do While Not theInstance.GetCTS() AndAlso DateTime.Now < timeout

@@ -38,8 +38,8 @@ Public Class FTDI232Driver
         CTS_RTS = &H100
     End Enum
 
-    ' Both empty what the unit has queued for the host: the F4500 driver purges with PURGE_TX
-    ' to "clear the buffer of all the incoming data from the serial port".
+    ' RX empties what the unit has queued for the host. A stand-in unit takes each write at once,
+    ' so PURGE_TX finds nothing waiting to go out.
     Public Enum PURGE
         RX = 1
         PURGE_TX = 2
@@ -95,7 +95,7 @@ Public Class FTDI232Driver
     End Function
 
     Public Function PurgeIO(ByVal what As PURGE) As Boolean
-        If IsOpen Then mUnit.Purge()
+        If IsOpen AndAlso what = PURGE.RX Then mUnit.Purge()
         Return IsOpen
     End Function
 

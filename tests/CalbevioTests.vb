@@ -80,6 +80,30 @@ Public Class CalbevioTests
     End Sub
 
     <Fact>
+    Public Sub CO2CalibrationWaitsForAMeasuredRateAfterLongIdleGasFlow()
+        Environment.SetEnvironmentVariable("FTDI232_UNITS", DefaultUnits)
+        Environment.SetEnvironmentVariable("FTDI232_LOG", Path.Combine(Folder, "co2idle.log"))
+        Dim main As New MainForm(), afterFirstTick() As String
+        Using dialog As New CO2CalForm(main, main.F6000Driver), closer As Timer = CloseMessageBoxes()
+            Handle(dialog, "tmrStartUpCheck_Tick")
+            Handle(dialog, "tmrStartUpCheck_Tick")
+            For tick As Integer = 1 To 181
+                Handle(dialog, "tmrMain_Tick")
+            Next
+            CType(Member(dialog, "nudSampleConcentration"), NumericUpDown).Value = 400
+            Handle(dialog, "btnGoStop_Click")
+            Handle(dialog, "tmrMain_Tick")
+            afterFirstTick = Sent()
+            For tick As Integer = 1 To 59
+                Handle(dialog, "tmrMain_Tick")
+            Next
+            Handle(dialog, "CO2CalForm_FormClosing", New FormClosingEventArgs(CloseReason.UserClosing, False))
+        End Using
+        Assert.DoesNotContain(Frame(&H34, 32, &H34, &H30, &H30), afterFirstTick)
+        Assert.Contains(Frame(&H34, 32, &H34, &H30, &H30), Sent())
+    End Sub
+
+    <Fact>
     Public Sub CO2CalibrationStopsWhenNoTesterIsFound()
         Units(F4500Unit)
         Dim main As New MainForm()
@@ -180,7 +204,7 @@ Public Class CalbevioTests
         Dim details As PropertyDescriptorCollection = TypeDescriptor.GetProperties(main.Test)
         details("TestLocation").SetValue(main.Test, "Bay 9")
         details("CustomerName").SetValue(main.Test, "Harbour Divers")
-        details("CustomerAddress").SetValue(main.Test, "1 Quay Street")
+        details("CustomerAddress").SetValue(main.Test, "1 Quay Street, Portsmouth")
         details("NextTestDate").SetValue(main.Test, New Date(2027, 3, 1))
         details("UseElapsedHours").SetValue(main.Test, True)
         details("ElapsedHours").SetValue(main.Test, 120)
@@ -191,7 +215,7 @@ Public Class CalbevioTests
         End Using
         Assert.True(main.OpenTestFile(Path.Combine(edited, "6A1B2D40.f6c"), False))
         Dim test As TestData = CType(main.Test, TestData)
-        Assert.Equal({"Bay 9", "Harbour Divers", "1 Quay Street", "Compressor room"}, {test.TestLocation, test.CustomerName, test.CustomerAddress, test.TestOperator})
+        Assert.Equal({"Bay 9", "Harbour Divers", "1 Quay Street, Portsmouth", "Compressor room"}, {test.TestLocation, test.CustomerName, test.CustomerAddress, test.TestOperator})
         Assert.Equal(New Date(2027, 3, 1), test.NextTestDate)
         Assert.Equal({1, 120, 3400}, {If(test.UseElapsedHours, 1, 0), test.ElapsedHours, test.CompressorHours})
     End Sub

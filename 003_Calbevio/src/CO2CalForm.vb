@@ -506,10 +506,10 @@ Partial Public Class CO2CalForm
 
             mComputeCO2Reading()
 
-            ' Acceptance is judged only after 180 s of good gas pressure. After that, more than
-            ' 600 further ticks (about 10 minutes, as the instructions warn) aborts the
-            ' calibration.
-            If Integer.Parse(lblGasDurationTime.Text) > mRateOK Then
+            ' Acceptance is judged only after 180 s of good gas pressure, and once a first rate
+            ' has been measured over a minute of samples. After that, more than 600 further
+            ' ticks (about 10 minutes, as the instructions warn) aborts the calibration.
+            If Integer.Parse(lblGasDurationTime.Text) > mRateOK AndAlso mCO2Changing Then
 
                 mExtraTime = mExtraTime + 1
 

@@ -1054,13 +1054,13 @@ Public Structure TestData
     End Function
 
     Private Function ConvertStringForXML(ByVal readFromFileString As String) As String
-        readFromFileString = readFromFileString.Replace(Microsoft.VisualBasic.ChrW(92), ", ")
+        readFromFileString = readFromFileString.Replace(", ", Microsoft.VisualBasic.ChrW(92))
         readFromFileString = readFromFileString.Replace(Microsoft.VisualBasic.ChrW(186), "Degree")
         Return readFromFileString
     End Function
 
     Private Function ConvertStringFromXML(ByVal readFromFileString As String) As String
-        readFromFileString = readFromFileString.Replace(", ", Microsoft.VisualBasic.ChrW(92))
+        readFromFileString = readFromFileString.Replace(Microsoft.VisualBasic.ChrW(92), ", ")
         readFromFileString = readFromFileString.Replace("Degree", Microsoft.VisualBasic.ChrW(186))
         Return readFromFileString
     End Function

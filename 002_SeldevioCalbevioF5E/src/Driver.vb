@@ -773,12 +773,6 @@ Public Class Driver
         ' to four sends.
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_CONTROL, xByteBufferRead, Nothing, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -790,12 +784,6 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_SCREEN, xByteBufferRead, Nothing, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -832,12 +820,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_TEXT, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -850,12 +832,6 @@ Public Class Driver
         xByteBufferWrite(0) = CType(code, Byte)
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_MACRO, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -873,12 +849,6 @@ Public Class Driver
         End If
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SENSOR_POWER, xByteBufferRead, xByteBufferWrite, 1000, 3)
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1067,12 +1037,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DUAL_CO_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1178,12 +1142,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1220,12 +1178,6 @@ Public Class Driver
         xByteBufferWrite(5) = CType(offset And &HFF, Byte)
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_FLOW_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
     End Function
@@ -1316,12 +1268,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1372,12 +1318,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_CAL_AIR, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1413,12 +1353,6 @@ Public Class Driver
         xByteBufferWrite(9) = CType(cal_val And &HFF, Byte)
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_ADD_CO2_CAL_RECORD, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -1569,11 +1503,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_CAL_FINE, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         ' The power cycle runs whether or not the command succeeded; the result reflects only the
         ' calibration command.
@@ -1592,12 +1521,6 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CAL_DEFAULTS, xByteBufferRead, Nothing, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -1619,12 +1542,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PORT_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
     End Function
 
@@ -1642,12 +1559,6 @@ Public Class Driver
 
         ' The 100 ms deadline covers the CTS wait, all resends and the reply.
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_FAN, xByteBufferRead, xByteBufferWrite, 100, 3)
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1669,12 +1580,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SOLENOIDS, xByteBufferRead, xByteBufferWrite, 100, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1691,12 +1596,6 @@ Public Class Driver
         xByteBufferWrite(1) = CType(standards And &HFF, Byte)
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_ALLOWED_STANDARDS, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -1715,12 +1614,6 @@ Public Class Driver
         End If
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_RELAY, xByteBufferRead, xByteBufferWrite, 100, 3)
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1731,12 +1624,6 @@ Public Class Driver
 
         ' The 100 ms deadline covers the CTS wait, all resends and the reply.
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET, xByteBufferRead, Nothing, 100, 3)
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
     End Function
 
@@ -1770,12 +1657,6 @@ Public Class Driver
         xByteBufferWrite(5) = CType(ss, Byte)
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DATETIME, xByteBufferRead, xByteBufferWrite, 1000, 3)
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1809,12 +1690,6 @@ Public Class Driver
         xByteBufferWrite(5) = CType(ss, Byte)
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DATETIME, xByteBufferRead, xByteBufferWrite, 1000, 3)
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1830,12 +1705,6 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CALDATE, xByteBufferRead, Nothing, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -1855,9 +1724,6 @@ Public Class Driver
             ' Cached as major × 100 + minor, the same form ReadHWVersion produces, so the LCD
             ' methods follow the new value without a re-read. 4, 0 gives 400.
             f5EHWVersion = (Maj * 100) + Min
-            retOK = True
-        Else
-            retOK = False
         End If
 
         Return retOK
@@ -1873,12 +1739,6 @@ Public Class Driver
         xByteBufferWrite(1) = CType(serial And &HFF, Byte)
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SERIAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1932,12 +1792,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_FILTER, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -1989,12 +1843,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_MANUAL_ZERO, xByteBufferRead, xByteBufferWrite, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -2013,12 +1861,6 @@ Public Class Driver
         xByteBufferWrite(0) = code
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_EXTENDED, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -2062,12 +1904,6 @@ Public Class Driver
         End If
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_IS_AT_PRESSURE, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -2117,12 +1953,6 @@ Public Class Driver
         End If
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DUAL_CO_CAPABILITY, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -2469,12 +2299,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -2485,12 +2309,6 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET_CO2_CAL_RECORDS, xByteBufferRead, Nothing, 50, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
 
@@ -2505,7 +2323,6 @@ Public Class Driver
         retOK = Me.sendF5CommandPacket(39, 39, MESSAGE_CODES.CMD_READ_CO2_EXTENDED_VALUES, xByteBufferRead, Nothing, 1000, 3)
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
-            retOK = True
 
             'Extract the V=<value> section (bytes 4-8, MSB first)
             wordval = (CType(xByteBufferRead(4), Integer) - 48)
@@ -2563,12 +2380,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LOGO_START_WRITE, xByteBufferRead, Nothing, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
 
     End Function
@@ -2621,11 +2432,6 @@ Public Class Driver
 
         Dim retOK As Boolean = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_START_PROG, xByteBufferRead, Nothing, 1000, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         ' Hardware 400 and above: the host switches to 230400 baud, then waits 1 s before any
         ' chunk. And also runs SetBaudRate when the command failed. With f5EHWVersion at 0 the
@@ -2687,10 +2493,6 @@ Public Class Driver
         Else
             ' Older hardware ends programming with the ordinary command.
             retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_END_PROG, xByteBufferRead, Nothing, 1000, 3)
-            If retOK Then
-                retOK = True
-
-            End If
         End If
 
         Return retOK
@@ -3559,12 +3361,6 @@ Public Class Driver
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_ON, xByteBufferRead, Nothing, 50, 3)
 
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
-
         Return retOK
     End Function
 
@@ -3573,12 +3369,6 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_OFF, xByteBufferRead, Nothing, 50, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
     End Function
@@ -3592,12 +3382,6 @@ Public Class Driver
         xByteBufferWrite(0) = cal
 
         retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_SET, xByteBufferRead, xByteBufferWrite, 1000, 3)
-
-        If retOK Then
-            retOK = True
-        Else
-            retOK = False
-        End If
 
         Return retOK
     End Function

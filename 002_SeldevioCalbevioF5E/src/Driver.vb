@@ -883,39 +883,39 @@ Public Class Driver
             End If
 
             'This will be the mains voltage when on DC and % remaining in the battery when on battery
-            BatteryPercent = CType(xByteBufferRead(3), Integer)
+            BatteryPercent = xByteBufferRead(3)
 
             ' Single unsigned bytes, so 0 to 255 only.
             AirTemp = xByteBufferRead(4)
             AmbTemp = xByteBufferRead(5)
 
             ' Tenths: bytes 0x00 0xD1 (209) give 20.9.
-            myint = CType(xByteBufferRead(6) * 256, Integer) + CType(xByteBufferRead(7), Integer)
-            Oxygen = CType(myint, Single)
-            Oxygen = Oxygen / CType(10, Single)
+            myint = xByteBufferRead(6) * 256 + xByteBufferRead(7)
+            Oxygen = myint
+            Oxygen = Oxygen / 10
 
             ' Hundredths: bytes 0x01 0xF4 (500) give 5.00.
-            myint = CType(xByteBufferRead(8) * 256, Integer) + CType(xByteBufferRead(9), Integer)
-            Pressure = CType(myint, Single)
-            Pressure = Pressure / CType(100, Single)
+            myint = xByteBufferRead(8) * 256 + xByteBufferRead(9)
+            Pressure = myint
+            Pressure = Pressure / 100
 
-            myint = CType(xByteBufferRead(10) * 256, Integer) + CType(xByteBufferRead(11), Integer)
-            CO = CType(myint, Single)
-            CO = CO / CType(10, Single)
+            myint = xByteBufferRead(10) * 256 + xByteBufferRead(11)
+            CO = myint
+            CO = CO / 10
 
-            myint = CType(xByteBufferRead(12) * 256 + xByteBufferRead(13), Integer)
+            myint = xByteBufferRead(12) * 256 + xByteBufferRead(13)
             CO2 = myint
 
-            myint = CType(xByteBufferRead(14) * 256, Integer) + CType(xByteBufferRead(15), Integer)
+            myint = xByteBufferRead(14) * 256 + xByteBufferRead(15)
             Flow = myint
 
             ' Byte 16 is a sign byte and '-' (45) negates; bytes 17–18 hold the magnitude.
             ' Example: 45, 0x01, 0x2C gives -3.00 above firmware 124 and -30.0 up to 124.
-            myint = CType(xByteBufferRead(17) * 256 + xByteBufferRead(18), Integer)
+            myint = xByteBufferRead(17) * 256 + xByteBufferRead(18)
             If xByteBufferRead(16) = 45 Then
                 myint = -myint
             End If
-            Dewpoint = CType(myint, Single)
+            Dewpoint = myint
             If f5ESWVersion <= 124 Then
                 Dewpoint = Dewpoint / 10
             Else
@@ -927,11 +927,11 @@ Public Class Driver
             idx = 19
             ' With firmware up to 124, RawDewpoint is not assigned even on success.
             If f5ESWVersion > 124 Then
-                myint = CType(xByteBufferRead(idx + 1) * 256 + xByteBufferRead(idx + 2), Integer)
+                myint = xByteBufferRead(idx + 1) * 256 + xByteBufferRead(idx + 2)
                 If xByteBufferRead(idx) = 45 Then     'a '-' precedes the dewpoint value, so negate it
                     myint = -myint
                 End If
-                RawDewpoint = CType(myint, Single)
+                RawDewpoint = myint
                 ' Always tenths, while Dewpoint on the same firmware is in hundredths.
                 RawDewpoint = RawDewpoint / 10
                 idx += 3
@@ -944,21 +944,21 @@ Public Class Driver
             End If
             idx += 1
 
-            myint = CType(xByteBufferRead(idx) * 256, Integer) + CType(xByteBufferRead(idx + 1), Integer)
+            myint = xByteBufferRead(idx) * 256 + xByteBufferRead(idx + 1)
             idx += 2
             ' raw × 160 \ 786 + 40 with integer division: raw 0 gives 40, 393 gives 120, 786 gives
             ' 200.
             myint *= 160
             myint \= 786
             myint += 40
-            ExtOil = CType(myint, Integer)
+            ExtOil = myint
 
-            myint = CType(xByteBufferRead(idx) * 256, Integer) + CType(xByteBufferRead(idx + 1), Integer)
+            myint = xByteBufferRead(idx) * 256 + xByteBufferRead(idx + 1)
             idx += 2
             myint *= 160
             myint \= 786
             myint += 40
-            ExtFlow = CType(myint, Integer)
+            ExtFlow = myint
 
         Else
             ' OnBattery is not reset on failure and keeps the caller's value.
@@ -1000,10 +1000,10 @@ Public Class Driver
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
             Sense = myint
 
-            myint = CType(xByteBufferRead(4) * 256, Integer) + CType(xByteBufferRead(5), Integer)
+            myint = xByteBufferRead(4) * 256 + xByteBufferRead(5)
             Aux = myint
 
         Else
@@ -1058,10 +1058,10 @@ Public Class Driver
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
             gain = myint
 
-            myint = CType(xByteBufferRead(4) * 256, Integer) + CType(xByteBufferRead(5), Integer)
+            myint = xByteBufferRead(4) * 256 + xByteBufferRead(5)
             sensitivity = myint
 
         Else
@@ -1091,7 +1091,7 @@ Public Class Driver
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
             co_reading = myint
 
         Else
@@ -1108,7 +1108,7 @@ Public Class Driver
 
         Dim retOK As Boolean = Me.sendF5CommandPacket(5, 5, MESSAGE_CODES.CMD_GET_DEWPOINT_AVERAGE, xByteBufferRead, Nothing, 500, 3)
         If retOK Then
-            myint = CType(xByteBufferRead(3) * 256, Integer) + CType(xByteBufferRead(4), Integer)
+            myint = xByteBufferRead(3) * 256 + xByteBufferRead(4)
         Else
             myint = 0
         End If
@@ -1153,7 +1153,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_FLOW_AVERAGE, xByteBufferRead, Nothing, 500, 3)
         If retOK Then
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
         Else
             myint = 0
         End If
@@ -1190,7 +1190,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO_AVERAGE, xByteBufferRead, Nothing, 500, 3)
         If retOK Then
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
         Else
             myint = 0
         End If
@@ -1204,7 +1204,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO2_RAW, xByteBufferRead, Nothing, 1000, 3)
         If retOK Then
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
         Else
             myint = 0
         End If
@@ -1234,18 +1234,18 @@ Public Class Driver
 
             ' The top byte shifts into the sign bit, so a first byte of 0x80 or more reads back
             ' negative, matching the two's complement the Set methods send.
-            flowSlope = (CType(xByteBufferRead(2), Integer) << 24) + (CType(xByteBufferRead(3), Integer) << 16) + (CType(xByteBufferRead(4), Integer) << 8) + CType(xByteBufferRead(5), Integer)
+            flowSlope = (CType(xByteBufferRead(2), Integer) << 24) + (CType(xByteBufferRead(3), Integer) << 16) + (CType(xByteBufferRead(4), Integer) << 8) + xByteBufferRead(5)
             ' The 16-bit and 8-bit fields always come back non-negative.
-            flowOffset = (CType(xByteBufferRead(6), Integer) << 8) + CType(xByteBufferRead(7), Integer)
+            flowOffset = (CType(xByteBufferRead(6), Integer) << 8) + xByteBufferRead(7)
 
-            coSlope = (CType(xByteBufferRead(8), Integer) << 8) + CType(xByteBufferRead(9), Integer)
+            coSlope = (CType(xByteBufferRead(8), Integer) << 8) + xByteBufferRead(9)
             coOffset = xByteBufferRead(10)
 
-            port1FlowRate = (CType(xByteBufferRead(11), Integer) << 24) + (CType(xByteBufferRead(12), Integer) << 16) + (CType(xByteBufferRead(13), Integer) << 8) + CType(xByteBufferRead(14), Integer)
-            port2FlowRate = (CType(xByteBufferRead(15), Integer) << 24) + (CType(xByteBufferRead(16), Integer) << 16) + (CType(xByteBufferRead(17), Integer) << 8) + CType(xByteBufferRead(18), Integer)
+            port1FlowRate = (CType(xByteBufferRead(11), Integer) << 24) + (CType(xByteBufferRead(12), Integer) << 16) + (CType(xByteBufferRead(13), Integer) << 8) + xByteBufferRead(14)
+            port2FlowRate = (CType(xByteBufferRead(15), Integer) << 24) + (CType(xByteBufferRead(16), Integer) << 16) + (CType(xByteBufferRead(17), Integer) << 8) + xByteBufferRead(18)
 
-            dewpointSlope = (CType(xByteBufferRead(19), Integer) << 24) + (CType(xByteBufferRead(20), Integer) << 16) + (CType(xByteBufferRead(21), Integer) << 8) + CType(xByteBufferRead(22), Integer)
-            dewpointOffset = (CType(xByteBufferRead(23), Integer) << 24) + (CType(xByteBufferRead(24), Integer) << 16) + (CType(xByteBufferRead(25), Integer) << 8) + CType(xByteBufferRead(26), Integer)
+            dewpointSlope = (CType(xByteBufferRead(19), Integer) << 24) + (CType(xByteBufferRead(20), Integer) << 16) + (CType(xByteBufferRead(21), Integer) << 8) + xByteBufferRead(22)
+            dewpointOffset = (CType(xByteBufferRead(23), Integer) << 24) + (CType(xByteBufferRead(24), Integer) << 16) + (CType(xByteBufferRead(25), Integer) << 8) + xByteBufferRead(26)
 
             retOK = True
 
@@ -1286,7 +1286,7 @@ Public Class Driver
         If val >= 1000 Then
             d_1000 = CType(val \ 1000, Byte)
             xByteBufferWrite(0) = CType(d_1000 + 48, Byte)
-            val -= CType(d_1000 * 1000, Integer)
+            val -= d_1000 * 1000
             firstPass = True
         Else
             xByteBufferWrite(0) = 32
@@ -1296,7 +1296,7 @@ Public Class Driver
         If val >= 100 OrElse firstPass Then
             d_100 = CType(val \ 100, Byte)
             xByteBufferWrite(1) = CType(d_100 + 48, Byte)
-            val -= CType(d_100 * 100, Integer)
+            val -= d_100 * 100
             firstPass = True
         Else
             xByteBufferWrite(1) = 32
@@ -1304,7 +1304,7 @@ Public Class Driver
         If val >= 10 OrElse firstPass Then
             d_10 = CType(val \ 10, Byte)
             xByteBufferWrite(2) = CType(d_10 + 48, Byte)
-            val -= CType(d_10 * 10, Integer)
+            val -= d_10 * 10
             firstPass = True
         Else
             xByteBufferWrite(2) = 32
@@ -1386,7 +1386,7 @@ Public Class Driver
         If retOK Then
 
             ' The caller's arrays must have at least numFound elements; they are filled in place.
-            numFound = CInt(xByteBufferRead(2))
+            numFound = xByteBufferRead(2)
 
             For i As Integer = 0 To numFound - 1
                 dd = xByteBufferRead(idx) : idx += 1
@@ -1402,8 +1402,8 @@ Public Class Driver
                 Catch
                     Return False
                 End Try
-                reading = CType(xByteBufferRead(idx) * 256, Integer) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-                cal_val = CType(xByteBufferRead(idx) * 256, Integer) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+                reading = xByteBufferRead(idx) * 256 + xByteBufferRead(idx + 1) : idx += 2
+                cal_val = xByteBufferRead(idx) * 256 + xByteBufferRead(idx + 1) : idx += 2
                 If f5ESWVersion >= 119 Then
                     testCount = xByteBufferRead(idx) : idx += 1
                     TestsSinceLastCal(i) = testCount
@@ -1438,7 +1438,7 @@ Public Class Driver
         If measured >= 1000 Then
             d_1000 = CType(measured \ 1000, Byte)
             xByteBufferWrite(0) = CType(d_1000 + 48, Byte)
-            measured -= CType(d_1000 * 1000, Integer)
+            measured -= d_1000 * 1000
             firstPass = True
         Else
             xByteBufferWrite(0) = 32
@@ -1446,7 +1446,7 @@ Public Class Driver
         If measured >= 100 OrElse firstPass Then
             d_100 = CType(measured \ 100, Byte)
             xByteBufferWrite(1) = CType(d_100 + 48, Byte)
-            measured -= CType(d_100 * 100, Integer)
+            measured -= d_100 * 100
             firstPass = True
         Else
             xByteBufferWrite(1) = 32
@@ -1454,7 +1454,7 @@ Public Class Driver
         If measured >= 10 OrElse firstPass Then
             d_10 = CType(measured \ 10, Byte)
             xByteBufferWrite(2) = CType(d_10 + 48, Byte)
-            measured -= CType(d_10 * 10, Integer)
+            measured -= d_10 * 10
             firstPass = True
         Else
             xByteBufferWrite(2) = 32
@@ -1473,7 +1473,7 @@ Public Class Driver
         If expected >= 1000 Then
             d_1000 = CType(expected \ 1000, Byte)
             xByteBufferWrite(4) = CType(d_1000 + 48, Byte)
-            expected -= CType(d_1000 * 1000, Integer)
+            expected -= d_1000 * 1000
             firstPass = True
         Else
             xByteBufferWrite(4) = 32
@@ -1481,7 +1481,7 @@ Public Class Driver
         If expected >= 100 OrElse firstPass Then
             d_100 = CType(expected \ 100, Byte)
             xByteBufferWrite(5) = CType(d_100 + 48, Byte)
-            expected -= CType(d_100 * 100, Integer)
+            expected -= d_100 * 100
             firstPass = True
         Else
             xByteBufferWrite(5) = 32
@@ -1489,7 +1489,7 @@ Public Class Driver
         If expected >= 10 OrElse firstPass Then
             d_10 = CType(expected \ 10, Byte)
             xByteBufferWrite(6) = CType(d_10 + 48, Byte)
-            expected -= CType(d_10 * 10, Integer)
+            expected -= d_10 * 10
             firstPass = True
         Else
             xByteBufferWrite(6) = 32
@@ -1753,7 +1753,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_SERIAL, xByteBufferRead, Nothing, 50, 3)
         If retOK Then
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
         End If
 
         Return myint
@@ -1773,7 +1773,7 @@ Public Class Driver
         If filter >= 100 Then
             d_100 = CType(filter \ 100, Byte)
             xByteBufferWrite(0) = CType(d_100 + 48, Byte)
-            filter -= CType(d_100 * 100, Integer)
+            filter -= d_100 * 100
             firstPass = True
         Else
             xByteBufferWrite(0) = 32
@@ -1781,7 +1781,7 @@ Public Class Driver
         If filter >= 10 OrElse firstPass Then
             d_10 = CType(filter \ 10, Byte)
             xByteBufferWrite(1) = CType(d_10 + 48, Byte)
-            filter -= CType(d_10 * 10, Integer)
+            filter -= d_10 * 10
             firstPass = True
         Else
             xByteBufferWrite(1) = 32
@@ -1810,7 +1810,7 @@ Public Class Driver
         If zero >= 10000 Then
             d_10000 = CType(zero \ 10000, Byte)
             xByteBufferWrite(0) = CType(d_10000 + 48, Byte)
-            zero -= CType(d_10000 * 10000, Integer)
+            zero -= d_10000 * 10000
             firstPass = True
         Else
             xByteBufferWrite(0) = 32
@@ -1818,7 +1818,7 @@ Public Class Driver
         If zero >= 1000 OrElse firstPass Then
             d_1000 = CType(zero \ 1000, Byte)
             xByteBufferWrite(1) = CType(d_1000 + 48, Byte)
-            zero -= CType(d_1000 * 1000, Integer)
+            zero -= d_1000 * 1000
             firstPass = True
         Else
             xByteBufferWrite(1) = 32
@@ -1826,7 +1826,7 @@ Public Class Driver
         If zero >= 100 OrElse firstPass Then
             d_100 = CType(zero \ 100, Byte)
             xByteBufferWrite(2) = CType(d_100 + 48, Byte)
-            zero -= CType(d_100 * 100, Integer)
+            zero -= d_100 * 100
             firstPass = True
         Else
             xByteBufferWrite(2) = 32
@@ -1834,7 +1834,7 @@ Public Class Driver
         If zero >= 10 OrElse firstPass Then
             d_10 = CType(zero \ 10, Byte)
             xByteBufferWrite(3) = CType(d_10 + 48, Byte)
-            zero -= CType(d_10 * 10, Integer)
+            zero -= d_10 * 10
             firstPass = True
         Else
             xByteBufferWrite(3) = 32
@@ -1993,7 +1993,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, 3)
         If retOK Then
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
         End If
 
         Return myint
@@ -2024,7 +2024,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_NUM_TESTS_STORED, xByteBufferRead, Nothing, 50, 3)
         If retOK Then
 
-            myint = CType(xByteBufferRead(2), Integer)
+            myint = xByteBufferRead(2)
         Else
             myint = 0
         End If
@@ -2050,7 +2050,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(6, 6, MESSAGE_CODES.CMD_GET_TEST_DATE_TIME, xByteBufferRead, xByteBufferWrite, 500, 3)
         If retOK Then
 
-            myint = (CType(xByteBufferRead(2), Integer) << 24) + (CType(xByteBufferRead(3), Integer) << 16) + (CType(xByteBufferRead(4), Integer) << 8) + CType(xByteBufferRead(5), Integer)
+            myint = (CType(xByteBufferRead(2), Integer) << 24) + (CType(xByteBufferRead(3), Integer) << 16) + (CType(xByteBufferRead(4), Integer) << 8) + xByteBufferRead(5)
         End If
 
         ' Upper-case hex without leading zeros: 0x01020304 gives "1020304", and a failed read
@@ -2146,20 +2146,20 @@ Public Class Driver
             AmbTemp = xByteBufferRead(7)
 
             ' Tenths regardless of firmware, unlike the live dewpoint reading.
-            myint = CType(xByteBufferRead(9) * 256, Integer) + CType(xByteBufferRead(10), Integer)
+            myint = xByteBufferRead(9) * 256 + xByteBufferRead(10)
             If xByteBufferRead(8) = 45 Then
                 myint = -myint
             End If
-            Dewpoint = CType(myint, Single) : Dewpoint = Dewpoint / 10
+            Dewpoint = myint : Dewpoint = Dewpoint / 10
 
-            myint = CType(xByteBufferRead(11) * 256, Integer) + CType(xByteBufferRead(12), Integer)
-            Oxygen = CType(myint, Single) : Oxygen = Oxygen / 10
+            myint = xByteBufferRead(11) * 256 + xByteBufferRead(12)
+            Oxygen = myint : Oxygen = Oxygen / 10
 
-            myint = CType(xByteBufferRead(13) * 256, Integer) + CType(xByteBufferRead(14), Integer)
-            Pressure = CType(myint, Single) : Pressure = Pressure / 100
+            myint = xByteBufferRead(13) * 256 + xByteBufferRead(14)
+            Pressure = myint : Pressure = Pressure / 100
 
-            myint = CType(xByteBufferRead(15) * 256, Integer) + CType(xByteBufferRead(16), Integer)
-            SystemPressure = CType(myint, Single) : SystemPressure = SystemPressure / 100
+            myint = xByteBufferRead(15) * 256 + xByteBufferRead(16)
+            SystemPressure = myint : SystemPressure = SystemPressure / 100
 
             If xByteBufferRead(17) = 0 Then
                 UseSystemPressure = False
@@ -2167,9 +2167,9 @@ Public Class Driver
                 UseSystemPressure = True
             End If
 
-            myint = CType(xByteBufferRead(18) * 256, Integer) + CType(xByteBufferRead(19), Integer) : Flow = myint
+            myint = xByteBufferRead(18) * 256 + xByteBufferRead(19) : Flow = myint
 
-            myint = CType(xByteBufferRead(20) * 256, Integer) + CType(xByteBufferRead(21), Integer) : OilTime = CType(myint, UInt16)
+            myint = xByteBufferRead(20) * 256 + xByteBufferRead(21) : OilTime = CType(myint, UInt16)
 
             If xByteBufferRead(22) = 0 Then
                 UseOilImpactor = False
@@ -2177,35 +2177,35 @@ Public Class Driver
                 UseOilImpactor = True
             End If
 
-            OilResult = CType(xByteBufferRead(23), Byte)
+            OilResult = xByteBufferRead(23)
 
-            myint = CType(xByteBufferRead(24) * 256, Integer) + CType(xByteBufferRead(25), Integer) : WaterResult = CType(myint, UInt16)
-            myint = CType(xByteBufferRead(26) * 256, Integer) + CType(xByteBufferRead(27), Integer) : CO2Result = CType(myint, UInt16)
+            myint = xByteBufferRead(24) * 256 + xByteBufferRead(25) : WaterResult = CType(myint, UInt16)
+            myint = xByteBufferRead(26) * 256 + xByteBufferRead(27) : CO2Result = CType(myint, UInt16)
 
-            myint = CType(xByteBufferRead(28) * 256, Integer) + CType(xByteBufferRead(29), Integer) : COResult = CType(myint, Single)
+            myint = xByteBufferRead(28) * 256 + xByteBufferRead(29) : COResult = myint
             COResult = COResult / 10
 
-            myint = CType(xByteBufferRead(30) * 256, Integer) + CType(xByteBufferRead(31), Integer) : TubeResult = CType(myint, Integer)
+            myint = xByteBufferRead(30) * 256 + xByteBufferRead(31) : TubeResult = myint
 
             i = 32
             ' Same split as the size check above. On newer firmware the spare outputs keep the
             ' caller's values.
             If f5ESWVersion < 125 Then
-                myint = CType(xByteBufferRead(i) * 256, Integer) + CType(xByteBufferRead(i + 1), Integer)
-                Spare2Result = CType(myint, Integer)
+                myint = xByteBufferRead(i) * 256 + xByteBufferRead(i + 1)
+                Spare2Result = myint
                 i += 2
-                myint = CType(xByteBufferRead(i) * 256, Integer) + CType(xByteBufferRead(i + 1), Integer)
-                Spare3Result = CType(myint, Integer)
+                myint = xByteBufferRead(i) * 256 + xByteBufferRead(i + 1)
+                Spare3Result = myint
                 i += 2
-                myint = CType(xByteBufferRead(i) * 256, Integer) + CType(xByteBufferRead(i + 1), Integer)
-                Spare4Result = CType(myint, Integer)
+                myint = xByteBufferRead(i) * 256 + xByteBufferRead(i + 1)
+                Spare4Result = myint
                 i += 2
-                myint = CType(xByteBufferRead(i) * 256, Integer) + CType(xByteBufferRead(i + 1), Integer)
-                Spare5Result = CType(myint, Integer)
+                myint = xByteBufferRead(i) * 256 + xByteBufferRead(i + 1)
+                Spare5Result = myint
                 i += 2
             End If
 
-            AirSource = CType(xByteBufferRead(i), Byte) : i += 1
+            AirSource = xByteBufferRead(i) : i += 1
 
             If xByteBufferRead(i) = 0 Then
                 PassFail = False
@@ -2213,7 +2213,7 @@ Public Class Driver
                 PassFail = True
             End If
             i += 1
-            Standard = CType(xByteBufferRead(i), Integer) : i += 1
+            Standard = xByteBufferRead(i) : i += 1
 
             Location = ""
             Dim LocLen As Integer = xByteBufferRead(i) : i += 1
@@ -2325,39 +2325,39 @@ Public Class Driver
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
             'Extract the V=<value> section (bytes 4-8, MSB first)
-            wordval = (CType(xByteBufferRead(4), Integer) - 48)
+            wordval = (xByteBufferRead(4) - 48)
             wordval *= 10
-            wordval += CType(xByteBufferRead(5), Integer) - 48
+            wordval += xByteBufferRead(5) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(6), Integer) - 48
+            wordval += xByteBufferRead(6) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(7), Integer) - 48
+            wordval += xByteBufferRead(7) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(8), Integer) - 48
+            wordval += xByteBufferRead(8) - 48
             reference = wordval
 
             'Extract the Z=<value> section (bytes 14-18, MSB first)
-            wordval = (CType(xByteBufferRead(14), Integer) - 48)
+            wordval = (xByteBufferRead(14) - 48)
             wordval *= 10
-            wordval += CType(xByteBufferRead(15), Integer) - 48
+            wordval += xByteBufferRead(15) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(16), Integer) - 48
+            wordval += xByteBufferRead(16) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(17), Integer) - 48
+            wordval += xByteBufferRead(17) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(18), Integer) - 48
+            wordval += xByteBufferRead(18) - 48
             actual = wordval
 
             'Extract the T=<value> section (bytes 24-28, MSB first)
-            wordval = (CType(xByteBufferRead(24), Integer) - 48)
+            wordval = (xByteBufferRead(24) - 48)
             wordval *= 10
-            wordval += CType(xByteBufferRead(25), Integer) - 48
+            wordval += xByteBufferRead(25) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(26), Integer) - 48
+            wordval += xByteBufferRead(26) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(27), Integer) - 48
+            wordval += xByteBufferRead(27) - 48
             wordval *= 10
-            wordval += CType(xByteBufferRead(28), Integer) - 48
+            wordval += xByteBufferRead(28) - 48
             temperature = wordval
         End If
 
@@ -2598,7 +2598,7 @@ Public Class Driver
 
             ' major × 100 + minor: bytes 1 and 24 give 124. The thresholds 119, 120 and 124 used
             ' elsewhere compare against this form.
-            theSWVer = (CType(xByteBufferRead(2), Integer) * 100) + CType(xByteBufferRead(3), Integer)
+            theSWVer = (xByteBufferRead(2) * 100) + xByteBufferRead(3)
 
         End If
 
@@ -2616,7 +2616,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_HW_VER, xByteBufferRead, Nothing, 50, 3)
         If retOK Then
 
-            theHWVer = (CType(xByteBufferRead(2), Integer) * 100) + CType(xByteBufferRead(3), Integer)
+            theHWVer = (xByteBufferRead(2) * 100) + xByteBufferRead(3)
 
         End If
 
@@ -2636,7 +2636,7 @@ Public Class Driver
         Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_ALLOWED_STANDARDS, xByteBufferRead, Nothing, 50, 3)
         If retOK Then
 
-            myint = CType(xByteBufferRead(2) * 256, Integer) + CType(xByteBufferRead(3), Integer)
+            myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
         Else
             myint = 0
         End If
@@ -2745,12 +2745,12 @@ Public Class Driver
             standard = xByteBufferRead(idx) : idx += 1    '0 = All, 1 = CIMA, 2 = EN BA, 3 = EN MSA
             warn_mains_fail = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
             alarm_holdoff = xByteBufferRead(idx) : idx += 1   'max 255!
-            dim_after = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            seconds_commission_delay = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            minutes_per_reading = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            minutes_per_reminder = (CType(xByteBufferRead(idx), Integer) << 24) + (CType(xByteBufferRead(idx + 1), Integer) << 16) + (CType(xByteBufferRead(idx + 2), Integer) << 8) + CType(xByteBufferRead(idx + 3), Integer) : idx += 4
-            work_day_start = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            work_day_end = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            dim_after = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            seconds_commission_delay = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            minutes_per_reading = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            minutes_per_reminder = (CType(xByteBufferRead(idx), Integer) << 24) + (CType(xByteBufferRead(idx + 1), Integer) << 16) + (CType(xByteBufferRead(idx + 2), Integer) << 8) + xByteBufferRead(idx + 3) : idx += 4
+            work_day_start = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            work_day_end = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             warn_anytime = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
             remind_anytime = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
             beep_on_error = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
@@ -2787,12 +2787,12 @@ Public Class Driver
                 End If
             Next
 
-            skt1_max = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            skt1_min = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            skt1_max = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            skt1_min = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             skt1_test_upper = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
-            skt1_upper_limit = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            skt1_upper_limit = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             skt1_test_lower = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
-            skt1_lower_limit = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            skt1_lower_limit = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             skt1_beep_on_error = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
             skt1_alarm_on_error = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
             ' Decimals follow the alarm flag, the same order WriteOnlineConfig writes.
@@ -2825,30 +2825,30 @@ Public Class Driver
                 End If
             Next
 
-            skt2_max = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            skt2_min = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            skt2_max = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            skt2_min = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             skt2_test_upper = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
-            skt2_upper_limit = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            skt2_upper_limit = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             skt2_test_lower = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
-            skt2_lower_limit = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            skt2_lower_limit = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             skt2_beep_on_error = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
             skt2_alarm_on_error = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
             skt2_num_decimals = xByteBufferRead(idx) : idx += 1     'Set to 2 as far as possible.  0 = no decimals.
 
-            co_max = CType(xByteBufferRead(idx), Integer) : idx += 1
-            co2_max = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            o2_max = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            o2_min = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
-            h2o_max = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            co_max = xByteBufferRead(idx) : idx += 1
+            co2_max = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            o2_max = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            o2_min = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
+            h2o_max = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
 
             ' Dewpoint limits carry a separate sign byte, where '-' (0x2D) negates the following
             ' 16-bit magnitude. WriteOnlineConfig sends them as plain 16-bit values instead.
             tempbyte = xByteBufferRead(idx) : idx += 1
-            dew_max = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            dew_max = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             If tempbyte = &H2D Then dew_max = -dew_max
 
             tempbyte = xByteBufferRead(idx) : idx += 1
-            dew_min = (CType(xByteBufferRead(idx), Integer) << 8) + CType(xByteBufferRead(idx + 1), Integer) : idx += 2
+            dew_min = (CType(xByteBufferRead(idx), Integer) << 8) + xByteBufferRead(idx + 1) : idx += 2
             If tempbyte = &H2D Then dew_min = -dew_min
 
             ' These two bytes exist only in the 105-byte reply.
@@ -2997,7 +2997,7 @@ Public Class Driver
 
         ' NUL padding to the fixed width; ReadOnlineConfig ends the string at the first NUL.
         For lam = skt1_name.Length To 11 - 1
-            xByteBufferWrite2(idx) = CType(0, Byte)     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
@@ -3008,7 +3008,7 @@ Public Class Driver
         Next
 
         For lam = skt1_units.Length To 6 - 1
-            xByteBufferWrite2(idx) = CType(0, Byte)     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
@@ -3041,7 +3041,7 @@ Public Class Driver
         Next
 
         For lam = skt2_name.Length To 11 - 1
-            xByteBufferWrite2(idx) = CType(0, Byte)     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
@@ -3052,7 +3052,7 @@ Public Class Driver
         Next
 
         For lam = skt2_units.Length To 6 - 1
-            xByteBufferWrite2(idx) = CType(0, Byte)     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
@@ -3331,10 +3331,10 @@ Public Class Driver
 
         ' Nine bytes: ACK, code, three 16-bit values and one byte.
         If Me.sendF5CommandPacket(9, 9, MESSAGE_CODES.CMD_GET_CO2_FUDGE, xByteBufferRead, Nothing, 1000, 3) Then 'sendF5CommandPacket will return FALSE if read fails
-            co2At500 = (CType(xByteBufferRead(2), Integer) << 8) + CType(xByteBufferRead(3), Integer)
-            co2At0 = (CType(xByteBufferRead(4), Integer) << 8) + CType(xByteBufferRead(5), Integer)
-            co2SecsAdjust = (CType(xByteBufferRead(6), Integer) << 8) + CType(xByteBufferRead(7), Integer)
-            co2SecsMultiplier = CType(xByteBufferRead(8), Integer)
+            co2At500 = (CType(xByteBufferRead(2), Integer) << 8) + xByteBufferRead(3)
+            co2At0 = (CType(xByteBufferRead(4), Integer) << 8) + xByteBufferRead(5)
+            co2SecsAdjust = (CType(xByteBufferRead(6), Integer) << 8) + xByteBufferRead(7)
+            co2SecsMultiplier = xByteBufferRead(8)
 
             retOK = True
         End If

@@ -33,21 +33,20 @@ Public Class Driver
     ''' <summary>
     ''' Starts every command packet and is included in the checksum.
     ''' </summary>
-    Private Const STX As Integer = 27 '&H1B
+    Private Const ESC As Integer = 27 '&H1B
     ''' <summary>
     ''' Marks an error report in CheckFWUpgradeResult.
     ''' </summary>
-    Private Const EOT As Integer = 21 '&H15
+    Private Const NAK As Integer = 21 '&H15
     Private Const ACK As Integer = 6 '&H06
 
     'Code numbers for commands
+    ''' <summary>
+    ''' Members have no explicit values, so each one's position from 0 is the code byte sent in
+    ''' packets and echoed back in replies. Inserting, removing or reordering members changes
+    ''' every later code.
+    ''' </summary>
     Private Enum MESSAGE_CODES As Integer
-        ''' <summary>
-        ''' Members have no explicit values, so each one's position from 0 is the code byte sent in
-        ''' packets and echoed back in replies. Inserting, removing or reordering members changes
-        ''' every later code. LogoDoProgram, LCDDoProgram and WriteOnlineConfig compare the echo
-        ''' against the literal numbers 31, 40 and 43.
-        ''' </summary>
         CMD_FW_UPGRADE                  'Program binary in F5E
         CMD_GET_SW_VER                  'Read F5E software version
         CMD_GET_HW_VER                  'Read F5E Hardware version
@@ -174,8 +173,8 @@ Public Class Driver
     End Enum
 
 
-    'Private Instance used by this class
-    Private theInstance As FTDI232Driver
+    'FTDI driver instance used by this class
+    Private theFTDIDriver As FTDI232Driver
 
     ''' <summary>
     ''' 0 until ReadFWVersion succeeds, and 0 selects the oldest reply layouts in every
@@ -194,7 +193,7 @@ Public Class Driver
     ''' </summary>
     Public Sub New()
 
-        theInstance = New FTDI232Driver
+        theFTDIDriver = New FTDI232Driver
     End Sub
 
     ''' <summary>
@@ -266,18 +265,18 @@ Public Class Driver
         theOpenDevices.Add(m_serial)
 
         ' Opens by serial number, so the list index only has to be valid at this moment.
-        retOK = theInstance.Open(m_serial, 1)
+        retOK = theFTDIDriver.Open(m_serial, 1)
 
         ' And (not AndAlso) evaluates both sides. Every configuration call still runs after an
         ' earlier one fails, and the result is False if any failed.
-        retOK = retOK And theInstance.SetBaudRate(baud)
+        retOK = retOK And theFTDIDriver.SetBaudRate(baud)
 
         'Set the data configuration
-        retOK = retOK And theInstance.SetDataCharacteristics(8, 0, 0)
+        retOK = retOK And theFTDIDriver.SetDataCharacteristics(8, 0, 0)
         'Configure the USB
-        retOK = retOK And theInstance.SetUSBParameters(64, 64)
+        retOK = retOK And theFTDIDriver.SetUSBParameters(64, 64)
         'Configure the timeouts
-        retOK = retOK And theInstance.SetTimeouts(3000, 3000)
+        retOK = retOK And theFTDIDriver.SetTimeouts(3000, 3000)
         ' Only the handle is checked, and the cached firmware and hardware versions are not
         ' refreshed here.
         retOK = retOK And Me.VerifyOpen()
@@ -294,8 +293,8 @@ Public Class Driver
         ' Empty m_serial means there is nothing to release. This also makes repeated calls,
         ' including the one from Finalize, do nothing.
         If m_serial = "" Then Exit Sub
-        If theInstance.IsOpen Then
-            theInstance.Close()
+        If theFTDIDriver.IsOpen Then
+            theFTDIDriver.Close()
         End If
         ' theOpenDevices is shared, so this makes the device visible again to EnumerateDevices in
         ' every Driver instance.
@@ -309,12 +308,12 @@ Public Class Driver
     ''' <returns></returns>
     Public Function EnterFWUpgradeMode(ByVal fileSize As Long, ByVal timeoutMS As Integer) As Boolean
 
-        'Create a number of reusable byte arrays
-        Dim xByteBlock1(4) As Byte
         ' Handshake into the firmware loader, which must succeed before ProgramBytes. Sets
         ' m_fwUpdatePresent, which chooses how ProgramBytes paces chunks. Returns True only after
         ' the START block is sent and the loader's answer ends in ACK, NUL, ACK, '='.
-        Dim xByteBlock5(14) As Byte
+
+        'Create a number of reusable byte arrays
+        Dim xByteStartBlock(14) As Byte
         Dim xByteBufferRead(499) As Byte
 
         Dim numBytesAvailable As UInteger = 0
@@ -327,10 +326,10 @@ Public Class Driver
         Dim ulFileSize As Long = fileSize
 
         'Blank command response - used to test for communications problem
-        Dim theBlankResponse As String = Chr(27) + Chr(27) + Chr(6) + Chr(27) + Chr(27) + Chr(21) + Chr(27) + Chr(27)
+        Dim theBlankResponse As String = Chr(ESC) + Chr(ESC) + Chr(ACK) + Chr(ESC) + Chr(ESC) + Chr(NAK) + Chr(ESC) + Chr(ESC)
 
         'ACK response
-        Dim theAckResponse As String = Chr(27) + Chr(27) + Chr(6) + Chr(27) + Chr(2) + Chr(21) + Chr(27) + Chr(27)
+        Dim theAckResponse As String = Chr(ESC) + Chr(ESC) + Chr(ACK) + Chr(ESC) + Chr(2) + Chr(NAK) + Chr(ESC) + Chr(ESC)
 
         Dim theString As String
         Dim gotResp As Boolean
@@ -338,36 +337,36 @@ Public Class Driver
 
         'Prepare the byte-block used to pass the START command to the F5E
         'ie     0x3A 0x06 0x06 0x1B 0x06 0x1B + 8x (ASC-II hex representing file size) + 0x0A
-        xByteBlock5(0) = &H3A
-        xByteBlock5(1) = ACK
-        xByteBlock5(2) = ACK
-        xByteBlock5(3) = STX
-        xByteBlock5(4) = ACK
-        xByteBlock5(5) = STX
+        xByteStartBlock(0) = &H3A
+        xByteStartBlock(1) = ACK
+        xByteStartBlock(2) = ACK
+        xByteStartBlock(3) = ESC
+        xByteStartBlock(4) = ACK
+        xByteStartBlock(5) = ESC
 
         'Convert the double word representing the file size to write into the bytes into a string of ASC-II hex codes
-        xByteBlock5(13) = hex_conv(ulFileSize)
+        xByteStartBlock(13) = hex_conv(ulFileSize)
         ' Each shift brings the next nibble down, filling indexes 13 back to 6, so the most
         ' significant digit comes first. Example: fileSize 70000 = 0x11170 gives "00011170". Only
         ' the low 32 bits fit in eight characters; higher bits are dropped.
         ulFileSize = ulFileSize >> 4
-        xByteBlock5(12) = hex_conv(ulFileSize)
+        xByteStartBlock(12) = hex_conv(ulFileSize)
         ulFileSize = ulFileSize >> 4
-        xByteBlock5(11) = hex_conv(ulFileSize)
+        xByteStartBlock(11) = hex_conv(ulFileSize)
         ulFileSize = ulFileSize >> 4
-        xByteBlock5(10) = hex_conv(ulFileSize)
+        xByteStartBlock(10) = hex_conv(ulFileSize)
         ulFileSize = ulFileSize >> 4
-        xByteBlock5(9) = hex_conv(ulFileSize)
+        xByteStartBlock(9) = hex_conv(ulFileSize)
         ulFileSize = ulFileSize >> 4
-        xByteBlock5(8) = hex_conv(ulFileSize)
+        xByteStartBlock(8) = hex_conv(ulFileSize)
         ulFileSize = ulFileSize >> 4
-        xByteBlock5(7) = hex_conv(ulFileSize)
+        xByteStartBlock(7) = hex_conv(ulFileSize)
         ulFileSize = ulFileSize >> 4
-        xByteBlock5(6) = hex_conv(ulFileSize)
+        xByteStartBlock(6) = hex_conv(ulFileSize)
         ulFileSize = ulFileSize >> 4
 
         'Add the carriage return at the end of the block
-        xByteBlock5(14) = &HA
+        xByteStartBlock(14) = &HA
         'At this point, the array is ready to pass to the FTDI interface
 
 
@@ -379,7 +378,7 @@ Public Class Driver
         retOK = False
 
         'Purge the RX buffer prior to sending
-        theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
+        theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
         byteResponse = ""
 
         ' This loop only listens until one of the two patterns is seen; this method sends nothing
@@ -389,8 +388,8 @@ Public Class Driver
             'Small pause to allow char response to cockpit communications
             System.Threading.Thread.Sleep(10)
 
-            'Get the STX/ACK response from the F5E.  Build this into a byte array
-            numBytesAvailable = theInstance.ReadBytes(xByteBufferRead)
+            'Get the ESC/ACK response from the F5E.  Build this into a byte array
+            numBytesAvailable = theFTDIDriver.ReadBytes(xByteBufferRead)
 
             For i As Integer = 0 To CInt(numBytesAvailable) - 1
                 ' Bytes accumulate across reads, so a pattern split over two reads is still found.
@@ -400,7 +399,7 @@ Public Class Driver
             'Only continue once either the BLANK or the ACK response has been seen
             If byteResponse.Contains(theBlankResponse) OrElse byteResponse.Contains(theAckResponse) Then
                 ' Discards what was already read so the following waits start with fresh bytes.
-                theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
+                theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
 
                 gotResp = False
                 theString = ""
@@ -415,7 +414,7 @@ Public Class Driver
 
                         ' Waits for the '+' prompt before sending START. The prompt may be split
                         ' over reads, so characters accumulate in theString.
-                        numBytesAvailable = theInstance.ReadBytes(xByteBufferRead)
+                        numBytesAvailable = theFTDIDriver.ReadBytes(xByteBufferRead)
 
                         If numBytesAvailable <> 0 Then
                             For iByte As Integer = 0 To CInt(numBytesAvailable) - 1
@@ -435,17 +434,17 @@ Public Class Driver
                     ' Value 2 selects the CTS-paced transfer in ProgramBytes.
                     m_fwUpdatePresent = 2
                     ' This loop also ends on timeout, so CTS is tested again before sending.
-                    Do While Not theInstance.GetCTS() AndAlso DateTime.Now < timeout
+                    Do While Not theFTDIDriver.GetCTS() AndAlso DateTime.Now < timeout
                         System.Threading.Thread.Sleep(10)
                     Loop
                 End If
 
                 'If we have gotten to download mode then send the START command
-                If (m_fwUpdatePresent = 1 AndAlso gotResp) OrElse (m_fwUpdatePresent = 2 AndAlso theInstance.GetCTS()) Then
+                If (m_fwUpdatePresent = 1 AndAlso gotResp) OrElse (m_fwUpdatePresent = 2 AndAlso theFTDIDriver.GetCTS()) Then
 
                     'Purge before sending download command
-                    theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
-                    retOK = theInstance.WriteBytes(xByteBlock5, 15)
+                    theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
+                    retOK = theFTDIDriver.WriteBytes(xByteStartBlock, 15)
 
                     'Send command completed OK - now wait for DWNLD response
                     'the F5E will reply with DWNLD response indicating it is ready for file transfer
@@ -457,7 +456,7 @@ Public Class Driver
                         'Keep on checking until we see the DWNLD response or timeout has occured
                         Do While Not gotResp AndAlso DateTime.Now < timeout
 
-                            numBytesAvailable = theInstance.ReadBytes(xByteBufferRead)
+                            numBytesAvailable = theFTDIDriver.ReadBytes(xByteBufferRead)
                             If numBytesAvailable <> 0 Then
                                 For iByte As Integer = 0 To CInt(numBytesAvailable) - 1
                                     theString &= ChrW(xByteBufferRead(iByte))
@@ -510,12 +509,11 @@ Public Class Driver
 
 
         ' Waits for the loader's final report after the last chunk. After removing '+' and '_',
-        ' its last six characters are STX STX ACK ACK STX '-' for success, or STX STX EOT digit
-        ' STX '-' for a numbered error.
+        ' its last six characters are ESC ESC ACK ACK ESC '-' for success, or ESC ESC NAK digit
+        ' ESC '-' for a numbered error.
         Dim xByteBufferRead(999) As Byte
 
         Dim numBytesAvailable As UInteger = 0
-        Dim startTime As DateTime = DateTime.Now
         Dim timeout As DateTime = DateTime.Now.AddMilliseconds(timeoutMS)
         Dim retOK As Boolean
         Dim errCode As Integer
@@ -529,7 +527,7 @@ Public Class Driver
         ' Only listens. Bytes accumulate until '-' (0x2D) arrives or the deadline passes.
         Do While Not retOK AndAlso DateTime.Now < timeout
 
-            numBytesAvailable = theInstance.ReadBytes(xByteBufferRead)
+            numBytesAvailable = theFTDIDriver.ReadBytes(xByteBufferRead)
 
             If numBytesAvailable <> 0 Then
                 For i As Integer = 0 To CInt(numBytesAvailable) - 1
@@ -550,12 +548,12 @@ Public Class Driver
 
             'Now get the last 6 characters out of the byteResponse string and compare with the result codes
             Dim theLastChars() As Char = byteResponse.ToCharArray(byteResponse.Length - 6, 6)
-            If ((theLastChars(0) = ChrW(STX) AndAlso theLastChars(1) = ChrW(STX) AndAlso theLastChars(2) = ChrW(ACK) AndAlso theLastChars(3) = ChrW(ACK) AndAlso theLastChars(4) = ChrW(STX)) AndAlso theLastChars(5) = "-"c) Then
+            If ((theLastChars(0) = ChrW(ESC) AndAlso theLastChars(1) = ChrW(ESC) AndAlso theLastChars(2) = ChrW(ACK) AndAlso theLastChars(3) = ChrW(ACK) AndAlso theLastChars(4) = ChrW(ESC)) AndAlso theLastChars(5) = "-"c) Then
                 fwResult = FW_LOAD_ERRORS.ERROR_OK
             Else
                 ' The fourth character is read as an error digit only when this exact shape
                 ' matches; any other tail stays ERROR_UNKNOWN.
-                If ((theLastChars(0) = ChrW(STX) AndAlso theLastChars(1) = ChrW(STX) AndAlso theLastChars(2) = ChrW(EOT) AndAlso theLastChars(4) = ChrW(STX)) AndAlso theLastChars(5) = "-"c) Then
+                If ((theLastChars(0) = ChrW(ESC) AndAlso theLastChars(1) = ChrW(ESC) AndAlso theLastChars(2) = ChrW(NAK) AndAlso theLastChars(4) = ChrW(ESC)) AndAlso theLastChars(5) = "-"c) Then
                     'The error digit maps onto the first entries of FW_LOAD_ERRORS
                     errCode = AscW(theLastChars(3)) - 48
                     ' '1' (49 − 48) gives ERROR_CHECKSUM and '5' gives ERROR_OK. A character
@@ -601,7 +599,7 @@ Public Class Driver
 
         ' Sends one firmware chunk and requires the loader to echo it back. Chunks may carry
         ' trailing NUL padding, which is left out of the comparison but still sent.
-        Dim retOK As Boolean = theInstance.IsOpen
+        Dim retOK As Boolean = theFTDIDriver.IsOpen
         Dim xByteBufferRead(499) As Byte
 
         ' One deadline for waiting for the prompt, the write and the echo together.
@@ -616,7 +614,7 @@ Public Class Driver
         byteBuffer = byteBuffer.TrimEnd(New Char() {Chr(&H0)})
 
 
-        If theInstance.IsOpen Then
+        If theFTDIDriver.IsOpen Then
 
             'Null pointer check
             If bytes IsNot Nothing Then
@@ -626,13 +624,13 @@ Public Class Driver
                     If retOK Then
 
                         'Purge the RX buffer prior to sending
-                        theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
+                        theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
                         gotResp = False
                         byteResponse = ""
 
                         Do While Not gotResp AndAlso DateTime.Now < timeout
 
-                            numBytesAvailable = theInstance.ReadBytes(xByteBufferRead)
+                            numBytesAvailable = theFTDIDriver.ReadBytes(xByteBufferRead)
 
                             If numBytesAvailable <> 0 Then
                                 For i As Integer = 0 To CInt(numBytesAvailable) - 1
@@ -650,9 +648,9 @@ Public Class Driver
                         'If we got the relevant response from the F5E then send next chunk
                         If gotResp Then
                             'Purge the RX buffer prior to sending
-                            theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
+                            theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
                             ' Writes numBytes bytes exactly as given, padding included.
-                            retOK = theInstance.WriteBytes(bytes, numBytes)
+                            retOK = theFTDIDriver.WriteBytes(bytes, numBytes)
 
                             If retOK Then
                                 gotResp = False
@@ -660,7 +658,7 @@ Public Class Driver
 
                                 Do While Not gotResp AndAlso DateTime.Now < timeout
 
-                                    numBytesAvailable = theInstance.ReadBytes(xByteBufferRead)
+                                    numBytesAvailable = theFTDIDriver.ReadBytes(xByteBufferRead)
 
                                     If numBytesAvailable <> 0 Then
                                         For i As Integer = 0 To CInt(numBytesAvailable) - 1
@@ -691,7 +689,7 @@ Public Class Driver
                 ElseIf m_fwUpdatePresent = 2 Then
 
                     'Purge the RX buffer prior to sending
-                    theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
+                    theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
 
                     gotResp = False
                     byteResponse = ""
@@ -699,15 +697,15 @@ Public Class Driver
                     retOK = False
 
                     ' Mode 2: the loader paces chunks with CTS instead of a prompt.
-                    Do While Not theInstance.GetCTS() AndAlso DateTime.Now < timeout
+                    Do While Not theFTDIDriver.GetCTS() AndAlso DateTime.Now < timeout
                     Loop
 
-                    If theInstance.GetCTS() Then
+                    If theFTDIDriver.GetCTS() Then
                         System.Threading.Thread.Sleep(10)
 
                         'Send the bytes
-                        theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
-                        retOK = theInstance.WriteBytes(bytes, numBytes)
+                        theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
+                        retOK = theFTDIDriver.WriteBytes(bytes, numBytes)
 
                         If retOK Then
                             gotResp = False
@@ -718,8 +716,8 @@ Public Class Driver
 
                                 ' Sleeps 10 ms when nothing is queued instead of calling ReadBytes
                                 ' repeatedly.
-                                If theInstance.NumInBytes <> 0 Then
-                                    numBytesAvailable = theInstance.ReadBytes(xByteBufferRead)
+                                If theFTDIDriver.NumInBytes <> 0 Then
+                                    numBytesAvailable = theFTDIDriver.ReadBytes(xByteBufferRead)
 
                                     If numBytesAvailable <> 0 Then
                                         For i As Integer = 0 To CInt(numBytesAvailable) - 1
@@ -771,7 +769,7 @@ Public Class Driver
 
         ' Set commands expect a 2-byte reply, ACK and the echoed code. The 1 s deadline covers up
         ' to four sends.
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_CONTROL, xByteBufferRead, Nothing, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_CONTROL, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -783,7 +781,7 @@ Public Class Driver
 
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_SCREEN, xByteBufferRead, Nothing, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_SCREEN, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -818,7 +816,7 @@ Public Class Driver
             xByteBufferWrite(i + 6) = CType(AscW(text.Chars(i)) And &HFF, Byte)
         Next i
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_TEXT, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_TEXT, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -831,7 +829,7 @@ Public Class Driver
 
         xByteBufferWrite(0) = CType(code, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_MACRO, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PC_MACRO, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -848,7 +846,7 @@ Public Class Driver
             xByteBufferWrite(0) = 0
         End If
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SENSOR_POWER, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SENSOR_POWER, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
         Return retOK
 
     End Function
@@ -871,7 +869,7 @@ Public Class Driver
             ThisReadSize = 27
         End If
 
-        retOK = Me.sendF5CommandPacket(ThisReadSize, ThisReadSize, MESSAGE_CODES.CMD_GET_SENSOR_READINGS, xByteBufferRead, Nothing, 500, 3)
+        retOK = Me.sendF5CommandPacket(ThisReadSize, ThisReadSize, MESSAGE_CODES.CMD_GET_SENSOR_READINGS, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
@@ -996,7 +994,7 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         ' ACK, code, then SENSE and AUX as 16-bit big-endian values.
-        retOK = Me.sendF5CommandPacket(6, 6, MESSAGE_CODES.CMD_GET_DUAL_CO_READINGS, xByteBufferRead, Nothing, 500, 3)
+        retOK = Me.sendF5CommandPacket(6, 6, MESSAGE_CODES.CMD_GET_DUAL_CO_READINGS, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
@@ -1035,7 +1033,7 @@ Public Class Driver
         xByteBufferWrite(2) = CType((sensitivity >> 8) And &HFF, Byte)
         xByteBufferWrite(3) = CType(sensitivity And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DUAL_CO_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DUAL_CO_CAL, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1054,7 +1052,7 @@ Public Class Driver
         Dim myint As Integer = 0
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(6, 6, MESSAGE_CODES.CMD_GET_DUAL_CO_CAL, xByteBufferRead, Nothing, 500, 3)
+        retOK = Me.sendF5CommandPacket(6, 6, MESSAGE_CODES.CMD_GET_DUAL_CO_CAL, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
@@ -1087,7 +1085,7 @@ Public Class Driver
         Dim myint As Integer = 0
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO_READING, xByteBufferRead, Nothing, 500, 3)
+        retOK = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO_READING, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
@@ -1106,7 +1104,7 @@ Public Class Driver
         Dim xByteBufferRead(4) As Byte
         Dim myint As Integer
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(5, 5, MESSAGE_CODES.CMD_GET_DEWPOINT_AVERAGE, xByteBufferRead, Nothing, 500, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(5, 5, MESSAGE_CODES.CMD_GET_DEWPOINT_AVERAGE, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
         If retOK Then
             myint = xByteBufferRead(3) * 256 + xByteBufferRead(4)
         Else
@@ -1140,7 +1138,7 @@ Public Class Driver
         xByteBufferWrite(6) = CType((offset >> 8) And &HFF, Byte)
         xByteBufferWrite(7) = CType(offset And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_CAL, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1150,7 +1148,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte
         Dim myint As Integer
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_FLOW_AVERAGE, xByteBufferRead, Nothing, 500, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_FLOW_AVERAGE, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
         If retOK Then
 
             myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
@@ -1177,7 +1175,7 @@ Public Class Driver
         xByteBufferWrite(4) = CType((offset >> 8) And &HFF, Byte)
         xByteBufferWrite(5) = CType(offset And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_FLOW_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_FLOW_CAL, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
     End Function
@@ -1187,7 +1185,7 @@ Public Class Driver
         Dim myint As Integer
 
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO_AVERAGE, xByteBufferRead, Nothing, 500, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO_AVERAGE, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
         If retOK Then
 
             myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
@@ -1201,7 +1199,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte
         Dim myint As Integer
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO2_RAW, xByteBufferRead, Nothing, 1000, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_CO2_RAW, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
         If retOK Then
 
             myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
@@ -1230,7 +1228,7 @@ Public Class Driver
         dewpointSlope = 0
         dewpointOffset = 0
 
-        If Me.sendF5CommandPacket(27, 27, MESSAGE_CODES.CMD_GET_CALIBRATION_PARAMETERS, xByteBufferRead, Nothing, 1000, 3) Then 'sendF5CommandPacket will return FALSE if read fails
+        If Me.sendF5CommandPacket(27, 27, MESSAGE_CODES.CMD_GET_CALIBRATION_PARAMETERS, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES) Then 'sendF5CommandPacket will return FALSE if read fails
 
             ' The top byte shifts into the sign bit, so a first byte of 0x80 or more reads back
             ' negative, matching the two's complement the Set methods send.
@@ -1266,7 +1264,7 @@ Public Class Driver
         ' Offset is one byte, so only 0–255 round-trips; the slope is 16-bit.
         xByteBufferWrite(2) = CType(offset And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO_CAL, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1281,42 +1279,42 @@ Public Class Driver
         ' 5 gives "   5", 1234 gives "1234", and zero or negative gives "   1". Expects 0–9999; a
         ' thousands digit above 9 is not a digit character.
         Dim d_1000, d_100, d_10, d_1 As Byte
-        Dim firstPass As Boolean = False
+        Dim digitWritten As Boolean = False
 
         If val >= 1000 Then
             d_1000 = CType(val \ 1000, Byte)
             xByteBufferWrite(0) = CType(d_1000 + 48, Byte)
             val -= d_1000 * 1000
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(0) = 32
         End If
-        ' firstPass forces inner zeros once a higher digit is written, so 1005 gives "1005" rather
+        ' digitWritten forces inner zeros once a higher digit is written, so 1005 gives "1005" rather
         ' than "1  5".
-        If val >= 100 OrElse firstPass Then
+        If val >= 100 OrElse digitWritten Then
             d_100 = CType(val \ 100, Byte)
             xByteBufferWrite(1) = CType(d_100 + 48, Byte)
             val -= d_100 * 100
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(1) = 32
         End If
-        If val >= 10 OrElse firstPass Then
+        If val >= 10 OrElse digitWritten Then
             d_10 = CType(val \ 10, Byte)
             xByteBufferWrite(2) = CType(d_10 + 48, Byte)
             val -= d_10 * 10
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(2) = 32
         End If
-        If val >= 1 OrElse firstPass Then
+        If val >= 1 OrElse digitWritten Then
             d_1 = CType(val, Byte)
             xByteBufferWrite(3) = CType(d_1 + 48, Byte)
         Else
             xByteBufferWrite(3) = 49     '1
         End If
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_CAL_AIR, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_CAL_AIR, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1352,7 +1350,7 @@ Public Class Driver
         xByteBufferWrite(8) = CType(cal_val >> 8 And &HFF, Byte)
         xByteBufferWrite(9) = CType(cal_val And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_ADD_CO2_CAL_RECORD, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_ADD_CO2_CAL_RECORD, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1381,7 +1379,7 @@ Public Class Driver
             numBytes = 113  'Size of response is bigger as it contains the 'tests since last cal' (1.19+)
         End If
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(numBytes, numBytes, MESSAGE_CODES.CMD_GET_CO2_CAL_RECORDS, xByteBufferRead, Nothing, 1500, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(numBytes, numBytes, MESSAGE_CODES.CMD_GET_CO2_CAL_RECORDS, xByteBufferRead, Nothing, 1500, DEFAULT_RETRIES)
 
         If retOK Then
 
@@ -1432,34 +1430,34 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         Dim d_1000, d_100, d_10, d_1 As Byte
-        Dim firstPass As Boolean = False
+        Dim digitWritten As Boolean = False
 
         'The first block is the measured value
         If measured >= 1000 Then
             d_1000 = CType(measured \ 1000, Byte)
             xByteBufferWrite(0) = CType(d_1000 + 48, Byte)
             measured -= d_1000 * 1000
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(0) = 32
         End If
-        If measured >= 100 OrElse firstPass Then
+        If measured >= 100 OrElse digitWritten Then
             d_100 = CType(measured \ 100, Byte)
             xByteBufferWrite(1) = CType(d_100 + 48, Byte)
             measured -= d_100 * 100
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(1) = 32
         End If
-        If measured >= 10 OrElse firstPass Then
+        If measured >= 10 OrElse digitWritten Then
             d_10 = CType(measured \ 10, Byte)
             xByteBufferWrite(2) = CType(d_10 + 48, Byte)
             measured -= d_10 * 10
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(2) = 32
         End If
-        If measured >= 1 OrElse firstPass Then
+        If measured >= 1 OrElse digitWritten Then
             d_1 = CType(measured, Byte)
             xByteBufferWrite(3) = CType(d_1 + 48, Byte)
         Else
@@ -1467,41 +1465,41 @@ Public Class Driver
         End If
 
         ' Reset so the expected value is padded independently of the measured one.
-        firstPass = False
+        digitWritten = False
 
         'The second block is the expected value
         If expected >= 1000 Then
             d_1000 = CType(expected \ 1000, Byte)
             xByteBufferWrite(4) = CType(d_1000 + 48, Byte)
             expected -= d_1000 * 1000
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(4) = 32
         End If
-        If expected >= 100 OrElse firstPass Then
+        If expected >= 100 OrElse digitWritten Then
             d_100 = CType(expected \ 100, Byte)
             xByteBufferWrite(5) = CType(d_100 + 48, Byte)
             expected -= d_100 * 100
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(5) = 32
         End If
-        If expected >= 10 OrElse firstPass Then
+        If expected >= 10 OrElse digitWritten Then
             d_10 = CType(expected \ 10, Byte)
             xByteBufferWrite(6) = CType(d_10 + 48, Byte)
             expected -= d_10 * 10
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(6) = 32
         End If
-        If expected >= 1 OrElse firstPass Then
+        If expected >= 1 OrElse digitWritten Then
             d_1 = CType(expected, Byte)
             xByteBufferWrite(7) = CType(d_1 + 48, Byte)
         Else
             xByteBufferWrite(7) = 49     '1
         End If
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_CAL_FINE, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_CAL_FINE, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
 
         ' The power cycle runs whether or not the command succeeded; the result reflects only the
@@ -1520,7 +1518,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CAL_DEFAULTS, xByteBufferRead, Nothing, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CAL_DEFAULTS, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1540,7 +1538,7 @@ Public Class Driver
         xByteBufferWrite(6) = CType((port2 >> 8) And &HFF, Byte)
         xByteBufferWrite(7) = CType(port2 And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PORT_CAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_PORT_CAL, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
     End Function
@@ -1558,7 +1556,7 @@ Public Class Driver
         End If
 
         ' The 100 ms deadline covers the CTS wait, all resends and the reply.
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_FAN, xByteBufferRead, xByteBufferWrite, 100, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_FAN, xByteBufferRead, xByteBufferWrite, 100, DEFAULT_RETRIES)
         Return retOK
 
     End Function
@@ -1578,7 +1576,7 @@ Public Class Driver
             xByteBufferWrite(1) = 0
         End If
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SOLENOIDS, xByteBufferRead, xByteBufferWrite, 100, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SOLENOIDS, xByteBufferRead, xByteBufferWrite, 100, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1595,7 +1593,7 @@ Public Class Driver
         xByteBufferWrite(0) = CType((standards >> 8) And &HFF, Byte)
         xByteBufferWrite(1) = CType(standards And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_ALLOWED_STANDARDS, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_ALLOWED_STANDARDS, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1613,7 +1611,7 @@ Public Class Driver
             xByteBufferWrite(0) = 0
         End If
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_RELAY, xByteBufferRead, xByteBufferWrite, 100, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_RELAY, xByteBufferRead, xByteBufferWrite, 100, DEFAULT_RETRIES)
         Return retOK
 
     End Function
@@ -1623,7 +1621,7 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         ' The 100 ms deadline covers the CTS wait, all resends and the reply.
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET, xByteBufferRead, Nothing, 100, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET, xByteBufferRead, Nothing, 100, DEFAULT_RETRIES)
         Return retOK
     End Function
 
@@ -1656,7 +1654,7 @@ Public Class Driver
         xByteBufferWrite(4) = CType(nn, Byte)
         xByteBufferWrite(5) = CType(ss, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DATETIME, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DATETIME, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
         Return retOK
 
     End Function
@@ -1675,12 +1673,9 @@ Public Class Driver
 
         Dim dd, mm, yy, hh, nn, ss As Integer
 
-        'Get the requested date/time
-        Dim td As DateTime = datetime
-
         'Extract the content of the DateTime for delivery to the F5E
-        dd = td.Day : mm = td.Month : yy = td.Year - 2000
-        hh = td.Hour : nn = td.Minute : ss = td.Second
+        dd = datetime.Day : mm = datetime.Month : yy = datetime.Year - 2000
+        hh = datetime.Hour : nn = datetime.Minute : ss = datetime.Second
 
         xByteBufferWrite(0) = CType(dd, Byte)
         xByteBufferWrite(1) = CType(mm, Byte)
@@ -1689,7 +1684,7 @@ Public Class Driver
         xByteBufferWrite(4) = CType(nn, Byte)
         xByteBufferWrite(5) = CType(ss, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DATETIME, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DATETIME, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
         Return retOK
 
     End Function
@@ -1704,7 +1699,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CALDATE, xByteBufferRead, Nothing, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CALDATE, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1718,7 +1713,7 @@ Public Class Driver
         xByteBufferWrite(0) = CType(Maj, Byte)
         xByteBufferWrite(1) = CType(Min, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_HW_VERSION, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_HW_VERSION, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         If retOK Then
             ' Cached as major × 100 + minor, the same form ReadHWVersion produces, so the LCD
@@ -1738,7 +1733,7 @@ Public Class Driver
         xByteBufferWrite(0) = CType((serial >> 8) And &HFF, Byte)
         xByteBufferWrite(1) = CType(serial And &HFF, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SERIAL, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_SERIAL, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
         Return retOK
 
     End Function
@@ -1750,7 +1745,7 @@ Public Class Driver
 
         ' The 50 ms deadline covers the CTS wait, all resends and the reply. 0 is returned on
         ' failure as well as for serial 0.
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_SERIAL, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_SERIAL, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
 
             myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
@@ -1768,21 +1763,21 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         Dim d_100, d_10 As Byte
-        Dim firstPass As Boolean = False
+        Dim digitWritten As Boolean = False
 
         If filter >= 100 Then
             d_100 = CType(filter \ 100, Byte)
             xByteBufferWrite(0) = CType(d_100 + 48, Byte)
             filter -= d_100 * 100
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(0) = 32
         End If
-        If filter >= 10 OrElse firstPass Then
+        If filter >= 10 OrElse digitWritten Then
             d_10 = CType(filter \ 10, Byte)
             xByteBufferWrite(1) = CType(d_10 + 48, Byte)
             filter -= d_10 * 10
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(1) = 32
         End If
@@ -1790,7 +1785,7 @@ Public Class Driver
         ' the CO2 calibration writers.
         xByteBufferWrite(2) = CType(filter + 48, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_FILTER, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_FILTER, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1805,43 +1800,43 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         Dim d_10000, d_1000, d_100, d_10 As Byte
-        Dim firstPass As Boolean = False
+        Dim digitWritten As Boolean = False
 
         If zero >= 10000 Then
             d_10000 = CType(zero \ 10000, Byte)
             xByteBufferWrite(0) = CType(d_10000 + 48, Byte)
             zero -= d_10000 * 10000
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(0) = 32
         End If
-        If zero >= 1000 OrElse firstPass Then
+        If zero >= 1000 OrElse digitWritten Then
             d_1000 = CType(zero \ 1000, Byte)
             xByteBufferWrite(1) = CType(d_1000 + 48, Byte)
             zero -= d_1000 * 1000
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(1) = 32
         End If
-        If zero >= 100 OrElse firstPass Then
+        If zero >= 100 OrElse digitWritten Then
             d_100 = CType(zero \ 100, Byte)
             xByteBufferWrite(2) = CType(d_100 + 48, Byte)
             zero -= d_100 * 100
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(2) = 32
         End If
-        If zero >= 10 OrElse firstPass Then
+        If zero >= 10 OrElse digitWritten Then
             d_10 = CType(zero \ 10, Byte)
             xByteBufferWrite(3) = CType(d_10 + 48, Byte)
             zero -= d_10 * 10
-            firstPass = True
+            digitWritten = True
         Else
             xByteBufferWrite(3) = 32
         End If
         xByteBufferWrite(4) = CType(zero + 48, Byte)
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_MANUAL_ZERO, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_MANUAL_ZERO, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1860,7 +1855,7 @@ Public Class Driver
 
         xByteBufferWrite(0) = code
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_EXTENDED, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_EXTENDED, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1876,7 +1871,7 @@ Public Class Driver
         Dim xByteBufferRead(2) As Byte
         Dim theCode As Byte = 0
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_DEWPOINT_EXTENDED, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_DEWPOINT_EXTENDED, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
 
             theCode = xByteBufferRead(2)
@@ -1903,7 +1898,7 @@ Public Class Driver
             xByteBufferWrite(0) = 0
         End If
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_IS_AT_PRESSURE, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DEWPOINT_IS_AT_PRESSURE, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1920,7 +1915,7 @@ Public Class Driver
         Dim retOK As Boolean = False
         Dim isAtPressure As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_DEWPOINT_IS_AT_PRESSURE, xByteBufferRead, Nothing, 50, 3)
+        retOK = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_DEWPOINT_IS_AT_PRESSURE, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
 
         If retOK Then
 
@@ -1952,7 +1947,7 @@ Public Class Driver
             xByteBufferWrite(0) = 0
         End If
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DUAL_CO_CAPABILITY, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_DUAL_CO_CAPABILITY, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -1970,7 +1965,7 @@ Public Class Driver
         Dim retOK As Boolean = False
         Dim isAtDual As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_DUAL_CO_CAPABILITY, xByteBufferRead, Nothing, 50, 3)
+        retOK = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_DUAL_CO_CAPABILITY, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
 
         If retOK Then
 
@@ -1990,7 +1985,7 @@ Public Class Driver
         Dim myint As Integer = 0
 
         ' 0 on failure, the same as a unit that has done no tests.
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
 
             myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
@@ -2008,7 +2003,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte
 
         ' Any valid reply to the total-tests request counts as True; the count itself is ignored.
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
             Return True
         End If
@@ -2021,7 +2016,7 @@ Public Class Driver
         Dim myint As Integer = 0
 
         ' Single byte, so 0–255. The test readers send the test number as one byte as well.
-        Dim retOK As Boolean = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_NUM_TESTS_STORED, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_GET_NUM_TESTS_STORED, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
 
             myint = xByteBufferRead(2)
@@ -2047,7 +2042,7 @@ Public Class Driver
         Dim xByteBufferWrite(0) As Byte     'Command to send to F5E
         xByteBufferWrite(0) = CType(testNumber, Byte)
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(6, 6, MESSAGE_CODES.CMD_GET_TEST_DATE_TIME, xByteBufferRead, xByteBufferWrite, 500, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(6, 6, MESSAGE_CODES.CMD_GET_TEST_DATE_TIME, xByteBufferRead, xByteBufferWrite, 500, DEFAULT_RETRIES)
         If retOK Then
 
             myint = (CType(xByteBufferRead(2), Integer) << 24) + (CType(xByteBufferRead(3), Integer) << 16) + (CType(xByteBufferRead(4), Integer) << 8) + xByteBufferRead(5)
@@ -2069,7 +2064,7 @@ Public Class Driver
 
         Dim calDate As DateTime = DateTime.MinValue
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(5, 5, MESSAGE_CODES.CMD_GET_CALDATE, xByteBufferRead, Nothing, 500, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(5, 5, MESSAGE_CODES.CMD_GET_CALDATE, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
 
         If retOK Then
             dd = xByteBufferRead(2) : MM = xByteBufferRead(3) : YY = xByteBufferRead(4) : YY += 2000
@@ -2133,7 +2128,7 @@ Public Class Driver
             numBytes = 57       'Smaller response packet (without the spare results) for newer versions of software
         End If
 
-        If Me.sendF5CommandPacket(numBytes, numBytes, MESSAGE_CODES.CMD_GET_TEST_DETAILS, xByteBufferRead, xByteBufferWrite, 500, 3) Then
+        If Me.sendF5CommandPacket(numBytes, numBytes, MESSAGE_CODES.CMD_GET_TEST_DETAILS, xByteBufferRead, xByteBufferWrite, 500, DEFAULT_RETRIES) Then
 
             'We are assuming a precise content and therefore size for this data
 
@@ -2276,7 +2271,7 @@ Public Class Driver
         Dim retOK As Boolean
         Dim i As Integer
 
-        retOK = Me.sendF5CommandPacket(1354, 1354, MESSAGE_CODES.CMD_GET_TEST_LOGO, xByteBufferRead, Nothing, 1000, 3)
+        retOK = Me.sendF5CommandPacket(1354, 1354, MESSAGE_CODES.CMD_GET_TEST_LOGO, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
         ' Nothing is returned on failure.
         If Not retOK Then Return retStream
 
@@ -2297,7 +2292,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET_TOTAL_TESTS, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -2308,7 +2303,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET_CO2_CAL_RECORDS, xByteBufferRead, Nothing, 50, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RESET_CO2_CAL_RECORDS, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -2320,7 +2315,7 @@ Public Class Driver
         Dim retOK As Boolean = False
         Dim wordval As Integer
 
-        retOK = Me.sendF5CommandPacket(39, 39, MESSAGE_CODES.CMD_READ_CO2_EXTENDED_VALUES, xByteBufferRead, Nothing, 1000, 3)
+        retOK = Me.sendF5CommandPacket(39, 39, MESSAGE_CODES.CMD_READ_CO2_EXTENDED_VALUES, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
 
         If retOK Then 'sendF5CommandPacket will set retOK to FALSE if read fails
 
@@ -2378,7 +2373,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LOGO_START_WRITE, xByteBufferRead, Nothing, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LOGO_START_WRITE, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
 
         Return retOK
 
@@ -2409,18 +2404,12 @@ Public Class Driver
             xByteBufferWrite(i + 1) = bytes(i)
         Next i
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LOGO_CONTINUE_WRITE, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LOGO_CONTINUE_WRITE, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         If retOK Then
 
-            ' Success needs ACK followed by 31, the numeric code of CMD_LOGO_CONTINUE_WRITE echoed
-            ' back.
-            retOK = (xByteBufferRead(0) = ACK)
-            If xByteBufferRead(1) = 31 Then
-                retOK = retOK And True
-            Else
-                retOK = retOK And False
-            End If
+            ' Success needs ACK followed by the code of CMD_LOGO_CONTINUE_WRITE echoed back.
+            retOK = (xByteBufferRead(0) = ACK AndAlso xByteBufferRead(1) = MESSAGE_CODES.CMD_LOGO_CONTINUE_WRITE)
         End If
 
         Return retOK
@@ -2430,14 +2419,14 @@ Public Class Driver
     Public Function LCDStartProgram() As Boolean
         Dim xByteBufferRead(3) As Byte      'Response from F5E
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_START_PROG, xByteBufferRead, Nothing, 1000, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_START_PROG, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
 
 
         ' Hardware 400 and above: the host switches to 230400 baud, then waits 1 s before any
         ' chunk. And also runs SetBaudRate when the command failed. With f5EHWVersion at 0 the
         ' older path is used.
         If Me.f5EHWVersion >= 400 Then
-            retOK = retOK And Me.theInstance.SetBaudRate(FTDI232Driver.BAUD_RATE.FT_BAUD_230400)
+            retOK = retOK And Me.theFTDIDriver.SetBaudRate(FTDI232Driver.BAUD_RATE.FT_BAUD_230400)
             System.Threading.Thread.Sleep(1000)
         End If
 
@@ -2457,31 +2446,30 @@ Public Class Driver
 
             'HW Revision 4.0 , strange LCD Programmer behaviour
             System.Threading.Thread.Sleep(100)
-            retOK = Me.theInstance.SetBaudRate(FTDI232Driver.BAUD_RATE.FT_BAUD_115200)
-            retOK = False
+            Me.theFTDIDriver.SetBaudRate(FTDI232Driver.BAUD_RATE.FT_BAUD_115200)
 
             For i = 0 To 54
-                xByteBufferWrite(i) = &H1B
+                xByteBufferWrite(i) = ESC
             Next
 
-            Me.theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
+            Me.theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
 
-            Me.theInstance.WriteBytes(xByteBufferWrite, 55)
+            Me.theFTDIDriver.WriteBytes(xByteBufferWrite, 55)
             System.Threading.Thread.Sleep(500)
-            If Me.theInstance.NumInBytes = 0 Then
+            If Me.theFTDIDriver.NumInBytes = 0 Then
 
-                Me.theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
-                Me.theInstance.WriteBytes(xByteBufferWrite, 55)
+                Me.theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
+                Me.theFTDIDriver.WriteBytes(xByteBufferWrite, 55)
                 System.Threading.Thread.Sleep(500)
             End If
-            If Me.theInstance.NumInBytes >= 1 Then
+            If Me.theFTDIDriver.NumInBytes >= 1 Then
                 Dim retbufferread() As Byte
                 ' Sized to what is queued, so one ReadBytes call drains it.
-                ReDim retbufferread(CType(Me.theInstance.NumInBytes, Integer) - 1)
-                Dim NumBytesRead As Integer = CInt(Me.theInstance.ReadBytes(retbufferread))
+                ReDim retbufferread(CType(Me.theFTDIDriver.NumInBytes, Integer) - 1)
+                Dim NumBytesRead As Integer = CInt(Me.theFTDIDriver.ReadBytes(retbufferread))
 
                 If NumBytesRead >= 3 Then
-                    If retbufferread(0) = &H6 AndAlso retbufferread(1) = &H1B AndAlso retbufferread(2) = &H6 Then
+                    If retbufferread(0) = ACK AndAlso retbufferread(1) = ESC AndAlso retbufferread(2) = ACK Then
                         Console.Write("ok" + vbCrLf)
                         retOK = True
                     End If
@@ -2492,7 +2480,7 @@ Public Class Driver
 
         Else
             ' Older hardware ends programming with the ordinary command.
-            retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_END_PROG, xByteBufferRead, Nothing, 1000, 3)
+            retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_END_PROG, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES)
         End If
 
         Return retOK
@@ -2502,14 +2490,13 @@ Public Class Driver
         ' 258 bytes: start byte 0x11, length byte, up to 255 data bytes and a checksum.
         Dim xByteBufferWrite(257) As Byte     'Command to send to F5E
         Dim i As Integer
-        Dim j As UInt32
         Dim realnumread As Integer
         Dim CheckSum As Byte
         Dim k As Integer
         Dim thebyte As Byte
         Dim xRetArray(499) As Byte
         Dim xreadbuffer(3) As Byte      'Response from F5E
-        Dim xByteBufferRead2(totalBytes + 1) As Byte      'Command payload for older hardware
+        Dim xByteBufferPayload(totalBytes + 1) As Byte      'Command payload for older hardware
 
         ' The older path sends at most totalBytes bytes even when numBytes is larger.
         Dim realnumbytes As Integer = Math.Min(numBytes, totalBytes)
@@ -2549,12 +2536,12 @@ Public Class Driver
 
                 ' Drains whatever is queued, such as the previous frame's reply, so the wait below
                 ' sees only the new reply.
-                j = Me.theInstance.ReadBytes(xRetArray)
+                Me.theFTDIDriver.ReadBytes(xRetArray)
                 ' realnumread + 3 bytes: start, length, data and checksum.
-                Me.theInstance.WriteBytes(xByteBufferWrite, realnumread + 3)
+                Me.theFTDIDriver.WriteBytes(xByteBufferWrite, realnumread + 3)
                 timeout = DateTime.Now
                 timeout = timeout.AddSeconds(2)
-                While Me.theInstance.NumInBytes < 1
+                While Me.theFTDIDriver.NumInBytes < 1
                     If DateTime.Now > timeout Then
                         retOK = False
                         Exit While
@@ -2569,17 +2556,17 @@ Public Class Driver
             ' Older hardware: the payload is always totalBytes + 2 bytes, a 16-bit big-endian
             ' length and then the data, zero-padded.
             For k = 0 To totalBytes + 1
-                xByteBufferRead2(k) = 0
+                xByteBufferPayload(k) = 0
             Next
-            xByteBufferRead2(0) = CType((realnumbytes >> 8) And &HFF, Byte)
-            xByteBufferRead2(1) = CType(realnumbytes And &HFF, Byte)
+            xByteBufferPayload(0) = CType((realnumbytes >> 8) And &HFF, Byte)
+            xByteBufferPayload(1) = CType(realnumbytes And &HFF, Byte)
             For k = 0 To realnumbytes - 1
-                xByteBufferRead2(k + 2) = bytes(k)
+                xByteBufferPayload(k + 2) = bytes(k)
             Next
 
-            If Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_DO_PROG, xreadbuffer, xByteBufferRead2, 1000, 3) Then
-                ' ACK followed by 40, the numeric code of CMD_LCD_DO_PROG echoed back.
-                retOK = (xreadbuffer(0) = ACK AndAlso xreadbuffer(1) = 40)
+            If Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_LCD_DO_PROG, xreadbuffer, xByteBufferPayload, 1000, DEFAULT_RETRIES) Then
+                ' ACK followed by the code of CMD_LCD_DO_PROG echoed back.
+                retOK = (xreadbuffer(0) = ACK AndAlso xreadbuffer(1) = MESSAGE_CODES.CMD_LCD_DO_PROG)
             End If
         End If
 
@@ -2593,7 +2580,7 @@ Public Class Driver
         Dim theSWVer As Integer = 0
 
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_SW_VER, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_SW_VER, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
 
             ' major × 100 + minor: bytes 1 and 24 give 124. The thresholds 119, 120 and 124 used
@@ -2613,7 +2600,7 @@ Public Class Driver
         Dim theHWVer As Integer = 0
 
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_HW_VER, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_HW_VER, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
 
             theHWVer = (xByteBufferRead(2) * 100) + xByteBufferRead(3)
@@ -2633,7 +2620,7 @@ Public Class Driver
         Dim myint As Integer = 0
 
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_ALLOWED_STANDARDS, xByteBufferRead, Nothing, 50, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(4, 4, MESSAGE_CODES.CMD_GET_ALLOWED_STANDARDS, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
         If retOK Then
 
             myint = xByteBufferRead(2) * 256 + xByteBufferRead(3)
@@ -2716,7 +2703,7 @@ Public Class Driver
         Dim gotNull As Boolean
         Dim length As Integer = 0
         Dim xByteBufferRead() As Byte      'Response from F5E
-        Dim lam As Integer
+        Dim charNum As Integer
         Dim idx As Integer
         Dim tempChar As Char
         Dim tempbyte As Byte
@@ -2737,7 +2724,7 @@ Public Class Driver
         ' Data starts after ACK and the command code.
         idx = 2
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(length, length, MESSAGE_CODES.CMD_ONLINE_OPTIONS_READ, xByteBufferRead, Nothing, 500, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(length, length, MESSAGE_CODES.CMD_ONLINE_OPTIONS_READ, xByteBufferRead, Nothing, 500, DEFAULT_RETRIES)
         If retOK Then
 
             'This is a large block read but all elements are returned for FUTURE CHANGES TO SOFTWARE
@@ -2764,7 +2751,7 @@ Public Class Driver
             gotNull = False
             ' All 11 bytes are consumed even after the terminating NUL, so idx stays aligned with
             ' the fixed layout.
-            For lam = 0 To 11 - 1 'Fixed length name field
+            For charNum = 0 To 11 - 1 'Fixed length name field
                 tempChar = ChrW(xByteBufferRead(idx)) : idx += 1
                 If Not gotNull Then
                     If tempChar <> ControlChars.NullChar Then      'Null = string end
@@ -2776,7 +2763,7 @@ Public Class Driver
             Next
 
             gotNull = False
-            For lam = 0 To 6 - 1 'Fixed length units field
+            For charNum = 0 To 6 - 1 'Fixed length units field
                 tempChar = ChrW(xByteBufferRead(idx)) : idx += 1
                 If Not gotNull Then
                     If tempChar <> ControlChars.NullChar Then      'Null = string end
@@ -2802,7 +2789,7 @@ Public Class Driver
             skt2_used = If(xByteBufferRead(idx) > 0, True, False) : idx += 1
 
             gotNull = False
-            For lam = 0 To 11 - 1 'Fixed length name field
+            For charNum = 0 To 11 - 1 'Fixed length name field
                 tempChar = ChrW(xByteBufferRead(idx)) : idx += 1
                 If Not gotNull Then
                     If tempChar <> ControlChars.NullChar Then      'Null = string end
@@ -2814,7 +2801,7 @@ Public Class Driver
             Next
 
             gotNull = False
-            For lam = 0 To 6 - 1 'Fixed length units field
+            For charNum = 0 To 6 - 1 'Fixed length units field
                 tempChar = ChrW(xByteBufferRead(idx)) : idx += 1
                 If Not gotNull Then
                     If tempChar <> ControlChars.NullChar Then      'Null = string end
@@ -2933,11 +2920,11 @@ Public Class Driver
                                       ByVal skt2_lower_limit As Integer, ByVal skt2_beep_on_error As Boolean, ByVal skt2_alarm_on_error As Boolean,
                                       ByVal co_max As Integer, ByVal co2_max As Integer, ByVal o2_max As Integer, ByVal o2_min As Integer, ByVal h2o_max As Integer, ByVal dew_max As Integer, ByVal dew_min As Integer, ByVal flags As Byte, ByVal warn_pressure_secs As Integer) As Boolean
 
-        Dim xByteBufferRead3(3) As Byte     'Response
+        Dim xByteBufferRead(3) As Byte     'Response
         Dim length As Integer = 0
-        Dim xByteBufferWrite2() As Byte     'Write buffer array
+        Dim xByteBufferWrite() As Byte     'Write buffer array
         Dim idx As Integer
-        Dim lam As Integer
+        Dim charNum As Integer
 
         ' 98 bytes, 100 from firmware 120: the read layout without ACK, code and the configured
         ' flag. Dewpoint limits are plain 16-bit values here. Size and extra fields depend on
@@ -2948,162 +2935,162 @@ Public Class Driver
             length = 98
         End If
 
-        ReDim xByteBufferWrite2(length - 1)
+        ReDim xByteBufferWrite(length - 1)
         idx = 0
-        xByteBufferWrite2(idx) = CType(standard, Byte) : idx += 1
-        If warn_mains_fail Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        xByteBufferWrite(idx) = CType(standard, Byte) : idx += 1
+        If warn_mains_fail Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
         ' Only the low 8 bits go out: 300 is sent as 44.
-        xByteBufferWrite2(idx) = CType(alarm_holdoff And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((dim_after >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(dim_after And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((seconds_commission_delay >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(seconds_commission_delay And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((minutes_per_reading >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(minutes_per_reading And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(alarm_holdoff And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((dim_after >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(dim_after And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((seconds_commission_delay >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(seconds_commission_delay And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((minutes_per_reading >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(minutes_per_reading And &HFF, Byte) : idx += 1
 
-        xByteBufferWrite2(idx) = CType((minutes_per_reminder >> 24) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((minutes_per_reminder >> 16) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((minutes_per_reminder >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(minutes_per_reminder And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((minutes_per_reminder >> 24) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((minutes_per_reminder >> 16) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((minutes_per_reminder >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(minutes_per_reminder And &HFF, Byte) : idx += 1
 
-        xByteBufferWrite2(idx) = CType((work_day_start >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(work_day_start And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((work_day_end >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(work_day_end And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((work_day_start >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(work_day_start And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((work_day_end >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(work_day_end And &HFF, Byte) : idx += 1
 
-        If warn_anytime Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If warn_anytime Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        If remind_anytime Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If remind_anytime Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        If beep_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If beep_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        If alarm_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If alarm_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        If show_dewpoint_not_h2o Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If show_dewpoint_not_h2o Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        If show_dewpoint_at_pressure Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If show_dewpoint_at_pressure Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
 
         'Skt1
-        If skt1_used Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If skt1_used Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
         ' Each character keeps only its low byte. Names must be at most 11 characters and units at
         ' most 6; longer strings push every later field out of place.
-        For lam = 0 To skt1_name.Length - 1
-            xByteBufferWrite2(idx) = CType(AscW(skt1_name(lam)) And &HFF, Byte)
+        For charNum = 0 To skt1_name.Length - 1
+            xByteBufferWrite(idx) = CType(AscW(skt1_name(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
         ' NUL padding to the fixed width; ReadOnlineConfig ends the string at the first NUL.
-        For lam = skt1_name.Length To 11 - 1
-            xByteBufferWrite2(idx) = 0     'Null = string end
+        For charNum = skt1_name.Length To 11 - 1
+            xByteBufferWrite(idx) = 0     'Null = string end
             idx += 1
         Next
 
 
-        For lam = 0 To skt1_units.Length - 1
-            xByteBufferWrite2(idx) = CType(AscW(skt1_units(lam)) And &HFF, Byte)
+        For charNum = 0 To skt1_units.Length - 1
+            xByteBufferWrite(idx) = CType(AscW(skt1_units(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
-        For lam = skt1_units.Length To 6 - 1
-            xByteBufferWrite2(idx) = 0     'Null = string end
+        For charNum = skt1_units.Length To 6 - 1
+            xByteBufferWrite(idx) = 0     'Null = string end
             idx += 1
         Next
 
-        xByteBufferWrite2(idx) = CType((skt1_max >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt1_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((skt1_min >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt1_min And &HFF, Byte) : idx += 1
-        If skt1_test_upper Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        xByteBufferWrite(idx) = CType((skt1_max >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt1_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((skt1_min >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt1_min And &HFF, Byte) : idx += 1
+        If skt1_test_upper Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        xByteBufferWrite2(idx) = CType((skt1_upper_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt1_upper_limit And &HFF, Byte) : idx += 1
-        If skt1_test_lower Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        xByteBufferWrite(idx) = CType((skt1_upper_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt1_upper_limit And &HFF, Byte) : idx += 1
+        If skt1_test_lower Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        xByteBufferWrite2(idx) = CType((skt1_lower_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt1_lower_limit And &HFF, Byte) : idx += 1
-        If skt1_beep_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        xByteBufferWrite(idx) = CType((skt1_lower_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt1_lower_limit And &HFF, Byte) : idx += 1
+        If skt1_beep_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        If skt1_alarm_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If skt1_alarm_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
         'Set to 2 as far as possible.  0 = no decimals.
-        xByteBufferWrite2(idx) = CType(skt1_num_decimals, Byte)
+        xByteBufferWrite(idx) = CType(skt1_num_decimals, Byte)
         idx += 1
 
         'Skt2
-        If skt2_used Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If skt2_used Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        For lam = 0 To skt2_name.Length - 1
-            xByteBufferWrite2(idx) = CType(AscW(skt2_name(lam)) And &HFF, Byte)
+        For charNum = 0 To skt2_name.Length - 1
+            xByteBufferWrite(idx) = CType(AscW(skt2_name(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
-        For lam = skt2_name.Length To 11 - 1
-            xByteBufferWrite2(idx) = 0     'Null = string end
+        For charNum = skt2_name.Length To 11 - 1
+            xByteBufferWrite(idx) = 0     'Null = string end
             idx += 1
         Next
 
 
-        For lam = 0 To skt2_units.Length - 1
-            xByteBufferWrite2(idx) = CType(AscW(skt2_units(lam)) And &HFF, Byte)
+        For charNum = 0 To skt2_units.Length - 1
+            xByteBufferWrite(idx) = CType(AscW(skt2_units(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
-        For lam = skt2_units.Length To 6 - 1
-            xByteBufferWrite2(idx) = 0     'Null = string end
+        For charNum = skt2_units.Length To 6 - 1
+            xByteBufferWrite(idx) = 0     'Null = string end
             idx += 1
         Next
 
-        xByteBufferWrite2(idx) = CType((skt2_max >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt2_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((skt2_min >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt2_min And &HFF, Byte) : idx += 1
-        If skt2_test_upper Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        xByteBufferWrite(idx) = CType((skt2_max >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt2_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((skt2_min >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt2_min And &HFF, Byte) : idx += 1
+        If skt2_test_upper Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        xByteBufferWrite2(idx) = CType((skt2_upper_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt2_upper_limit And &HFF, Byte) : idx += 1
-        If skt2_test_lower Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        xByteBufferWrite(idx) = CType((skt2_upper_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt2_upper_limit And &HFF, Byte) : idx += 1
+        If skt2_test_lower Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        xByteBufferWrite2(idx) = CType((skt2_lower_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(skt2_lower_limit And &HFF, Byte) : idx += 1
-        If skt2_beep_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        xByteBufferWrite(idx) = CType((skt2_lower_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(skt2_lower_limit And &HFF, Byte) : idx += 1
+        If skt2_beep_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
-        If skt2_alarm_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
+        If skt2_alarm_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
         idx += 1
         'Set to 2 as far as possible.  0 = no decimals.
-        xByteBufferWrite2(idx) = CType(skt2_num_decimals, Byte)
+        xByteBufferWrite(idx) = CType(skt2_num_decimals, Byte)
         idx += 1
 
         ' One byte, so values above 255 wrap.
-        xByteBufferWrite2(idx) = CType(co_max And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite2(idx) = CType((co2_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 4 digits
-        xByteBufferWrite2(idx) = CType(co2_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((o2_max >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite2(idx) = CType(o2_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((o2_min >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite2(idx) = CType(o2_min And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((h2o_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite2(idx) = CType(h2o_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(co_max And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite(idx) = CType((co2_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 4 digits
+        xByteBufferWrite(idx) = CType(co2_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((o2_max >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite(idx) = CType(o2_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((o2_min >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite(idx) = CType(o2_min And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((h2o_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite(idx) = CType(h2o_max And &HFF, Byte) : idx += 1
         ' Negative limits go as 16-bit two's complement: -40 becomes FF D8.
-        xByteBufferWrite2(idx) = CType((dew_max >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(dew_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType((dew_min >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite2(idx) = CType(dew_min And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((dew_max >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(dew_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType((dew_min >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite(idx) = CType(dew_min And &HFF, Byte) : idx += 1
 
         If f5ESWVersion >= 120 Then
             'Extra parameters for FW v1.20+
-            xByteBufferWrite2(idx) = flags : idx += 1                       '1BYTE
+            xByteBufferWrite(idx) = flags : idx += 1                       '1BYTE
             ' One byte; values above 255 wrap.
-            xByteBufferWrite2(idx) = CType(warn_pressure_secs And &HFF, Byte) : idx += 1        '1 BYTE
+            xByteBufferWrite(idx) = CType(warn_pressure_secs And &HFF, Byte) : idx += 1        '1 BYTE
         End If
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_ONLINE_OPTIONS_WRITE, xByteBufferRead3, xByteBufferWrite2, 1000, 3)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_ONLINE_OPTIONS_WRITE, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         If retOK Then
-            ' ACK followed by 43, the numeric code of CMD_ONLINE_OPTIONS_WRITE echoed back.
-            If xByteBufferRead3(0) = ACK AndAlso xByteBufferRead3(1) = 43 Then
+            ' ACK followed by the code of CMD_ONLINE_OPTIONS_WRITE echoed back.
+            If xByteBufferRead(0) = ACK AndAlso xByteBufferRead(1) = MESSAGE_CODES.CMD_ONLINE_OPTIONS_WRITE Then
                 Return True
             Else
                 Return False
@@ -3120,7 +3107,7 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         ' Three-byte reply; True only when the data byte is ACK.
-        If Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_TEST_MMC, xByteBufferRead, Nothing, 1000, 3) Then
+        If Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_TEST_MMC, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES) Then
             retOK = (xByteBufferRead(2) = ACK)
         End If
 
@@ -3132,15 +3119,11 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        Dim starttime As DateTime = DateTime.Now
-
         ' The power cycle below runs whether the reset command succeeded or not; the result
         ' reflects only the reset command.
-        If Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_RESET_CO2_SENSOR, xByteBufferRead, Nothing, 2000, 3) Then
+        If Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_RESET_CO2_SENSOR, xByteBufferRead, Nothing, 2000, DEFAULT_RETRIES) Then
             retOK = (xByteBufferRead(2) = ACK)
         End If
-
-        Dim endtime As DateTime = DateTime.Now
 
         'The instrument can suffer an I2C "latch-up" in rare circumstances, especially on start-up but maybe through a fault on the sensor itself.
         'Do a complete reset of the sensor power (off/on) to clear this problem
@@ -3167,7 +3150,7 @@ Public Class Driver
             ' at least 1.5 s and about 10.5 s when all fail, leaving str as "Failed".
             str = "Failed"        'Output string
             System.Threading.Thread.Sleep(1500)
-            If Me.sendF5CommandPacket(141, 141, MESSAGE_CODES.CMD_GET_COZIR_INFO, xByteBufferRead, Nothing, 2000, 3) Then
+            If Me.sendF5CommandPacket(141, 141, MESSAGE_CODES.CMD_GET_COZIR_INFO, xByteBufferRead, Nothing, 2000, DEFAULT_RETRIES) Then
                 ' 137 bytes from offset 2 of the 141-byte reply, decoded as UTF-8.
                 str = System.Text.Encoding.UTF8.GetString(xByteBufferRead, 2, 137)
                 retOK = True
@@ -3196,7 +3179,7 @@ Public Class Driver
         For i = 0 To 2
             theString = "Failed"    'The string from the I3 processor
             System.Threading.Thread.Sleep(1500)
-            If Me.sendF5CommandPacket(141, 141, MESSAGE_CODES.CMD_GET_COZIR_INFO, xByteBufferRead, Nothing, 2000, 3) Then
+            If Me.sendF5CommandPacket(141, 141, MESSAGE_CODES.CMD_GET_COZIR_INFO, xByteBufferRead, Nothing, 2000, DEFAULT_RETRIES) Then
                 theString = System.Text.Encoding.UTF8.GetString(xByteBufferRead, 2, 137)
                 theString = theString.TrimEnd(New Char() {" "c})
                 ' An attempt counts only when the text starts with "*Ver="; any other reply is
@@ -3256,7 +3239,7 @@ Public Class Driver
         xByteBufferWrite(1) = CType((co2Zero >> 16) And &HFF, Byte)
         xByteBufferWrite(2) = CType((co2Zero >> 8) And &HFF, Byte)
         xByteBufferWrite(3) = CType(co2Zero And &HFF, Byte)
-        If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_ZERO, xByteBufferRead, xByteBufferWrite, 1500, 3) Then
+        If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_ZERO, xByteBufferRead, xByteBufferWrite, 1500, DEFAULT_RETRIES) Then
             retOK = False
 
         End If
@@ -3268,7 +3251,7 @@ Public Class Driver
             xByteBufferWrite(1) = CType((co2Span >> 16) And &HFF, Byte)
             xByteBufferWrite(2) = CType((co2Span >> 8) And &HFF, Byte)
             xByteBufferWrite(3) = CType(co2Span And &HFF, Byte)
-            If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_SPAN, xByteBufferRead, xByteBufferWrite, 1500, 3) Then
+            If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_SPAN, xByteBufferRead, xByteBufferWrite, 1500, DEFAULT_RETRIES) Then
                 retOK = False
 
             End If
@@ -3280,7 +3263,7 @@ Public Class Driver
             System.Threading.Thread.Sleep(500)
             xByteBufferWriteShort(0) = CType((co2Temp >> 8) And &HFF, Byte)
             xByteBufferWriteShort(1) = CType(co2Temp And &HFF, Byte)
-            If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_TEMP, xByteBufferRead, xByteBufferWriteShort, 1500, 3) Then
+            If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_TEMP, xByteBufferRead, xByteBufferWriteShort, 1500, DEFAULT_RETRIES) Then
                 retOK = False
             End If
 
@@ -3312,7 +3295,7 @@ Public Class Driver
 
         xByteBufferWrite(6) = CType(co2SecsMultiplier And &HFF, Byte)       '0-5 = 1 - 1024 increment factor
 
-        If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_FUDGE, xByteBufferRead, xByteBufferWrite, 1500, 3) Then
+        If Not Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_SET_CO2_FUDGE, xByteBufferRead, xByteBufferWrite, 1500, DEFAULT_RETRIES) Then
             retOK = False
         End If
 
@@ -3330,7 +3313,7 @@ Public Class Driver
         co2SecsMultiplier = 0
 
         ' Nine bytes: ACK, code, three 16-bit values and one byte.
-        If Me.sendF5CommandPacket(9, 9, MESSAGE_CODES.CMD_GET_CO2_FUDGE, xByteBufferRead, Nothing, 1000, 3) Then 'sendF5CommandPacket will return FALSE if read fails
+        If Me.sendF5CommandPacket(9, 9, MESSAGE_CODES.CMD_GET_CO2_FUDGE, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES) Then 'sendF5CommandPacket will return FALSE if read fails
             co2At500 = (CType(xByteBufferRead(2), Integer) << 8) + xByteBufferRead(3)
             co2At0 = (CType(xByteBufferRead(4), Integer) << 8) + xByteBufferRead(5)
             co2SecsAdjust = (CType(xByteBufferRead(6), Integer) << 8) + xByteBufferRead(7)
@@ -3348,7 +3331,7 @@ Public Class Driver
         Dim retOK As Boolean = False
 
         ' Three-byte reply; True only when the data byte is ACK.
-        If Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_TEST_CO2_AUTO_CAL_DISABLED, xByteBufferRead, Nothing, 1000, 3) Then
+        If Me.sendF5CommandPacket(3, 3, MESSAGE_CODES.CMD_TEST_CO2_AUTO_CAL_DISABLED, xByteBufferRead, Nothing, 1000, DEFAULT_RETRIES) Then
             retOK = (xByteBufferRead(2) = ACK)
         End If
 
@@ -3359,7 +3342,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_ON, xByteBufferRead, Nothing, 50, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_ON, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
 
         Return retOK
     End Function
@@ -3368,7 +3351,7 @@ Public Class Driver
         Dim xByteBufferRead(3) As Byte      'Response from F5E
         Dim retOK As Boolean = False
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_OFF, xByteBufferRead, Nothing, 50, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_OFF, xByteBufferRead, Nothing, 50, DEFAULT_RETRIES)
 
         Return retOK
     End Function
@@ -3381,7 +3364,7 @@ Public Class Driver
 
         xByteBufferWrite(0) = cal
 
-        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_SET, xByteBufferRead, xByteBufferWrite, 1000, 3)
+        retOK = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_RTCC_CAL_SET, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
 
         Return retOK
     End Function
@@ -3396,27 +3379,27 @@ Public Class Driver
     End Function
 
     ''' <summary>
-    ''' Build the command packet (STX, command code, payload, checksum) and send it to the F5E
+    ''' Build the command packet (ESC, command code, payload, checksum) and send it to the F5E
     ''' </summary>
-    ''' <param name="irq_code">Message code field</param>
+    ''' <param name="messageCode">Message code field</param>
     ''' <param name="xByteBufferSend">Payload to send (may be Nothing)</param>
     ''' <returns></returns>
-    Private Function sendF5Command(ByVal irq_code As MESSAGE_CODES, ByVal xByteBufferSend() As Byte) As Boolean
+    Private Function sendF5Command(ByVal messageCode As MESSAGE_CODES, ByVal xByteBufferSend() As Byte) As Boolean
 
         Dim xByteBufferWrite() As Byte
         Dim checkSum As Byte = 0
         Dim i As Integer
 
-        ' Packet is STX, command code, optional payload, checksum. The checksum is the sum of all
+        ' Packet is ESC, command code, optional payload, checksum. The checksum is the sum of all
         ' preceding bytes modulo 256. Example: CMD_GET_SW_VER (1) with no payload gives 27, 1, 28;
         ' CMD_SET_SENSOR_POWER (7) with payload 1 gives 27, 7, 1, 35.
-        If theInstance.IsOpen Then
+        If theFTDIDriver.IsOpen Then
             If xByteBufferSend IsNot Nothing Then
                 ' Upper bound Length + 2 gives Length + 3 bytes: two header bytes, the payload and
                 ' the checksum.
                 ReDim xByteBufferWrite(xByteBufferSend.Length + 2)
-                xByteBufferWrite(0) = STX
-                xByteBufferWrite(1) = CType(irq_code, Byte)
+                xByteBufferWrite(0) = ESC
+                xByteBufferWrite(1) = CType(messageCode, Byte)
                 checkSum = xByteBufferWrite(0)
                 checkSum = CType((CInt(checkSum) + xByteBufferWrite(1)) And &HFF, Byte)
                 For i = 0 To xByteBufferSend.Length - 1
@@ -3428,15 +3411,15 @@ Public Class Driver
                 xByteBufferWrite(i + 2) = checkSum
             Else
                 ReDim xByteBufferWrite(2)
-                xByteBufferWrite(0) = STX
-                xByteBufferWrite(1) = CType(irq_code, Byte)
+                xByteBufferWrite(0) = ESC
+                xByteBufferWrite(1) = CType(messageCode, Byte)
                 checkSum = xByteBufferWrite(0)
                 checkSum = CType((CInt(checkSum) + xByteBufferWrite(1)) And &HFF, Byte)
                 xByteBufferWrite(2) = checkSum
             End If
             ' Only reports whether the write went out. sendF5CommandPacket ignores this and judges
             ' by the reply instead.
-            Return theInstance.WriteBytes(xByteBufferWrite, xByteBufferWrite.Length)
+            Return theFTDIDriver.WriteBytes(xByteBufferWrite, xByteBufferWrite.Length)
         Else
             Return False
         End If
@@ -3450,7 +3433,7 @@ Public Class Driver
     Private Function VerifyOpen() As Boolean
 
         ' Only the handle state is checked; nothing is exchanged with the device here.
-        If theInstance.IsOpen Then Return True     'Device is apparently open
+        If theFTDIDriver.IsOpen Then Return True     'Device is apparently open
 
         Return False
     End Function
@@ -3501,14 +3484,14 @@ Public Class Driver
     ''' </summary>
     ''' <param name="retLen">Number of bytes expected in the response packet</param>
     ''' <param name="maxLen">Maximum length of a single response packet</param>
-    ''' <param name="irq_code">Message code field</param>
+    ''' <param name="messageCode">Message code field</param>
     ''' <param name="xByteBufferRead">Buffer containing response from F5E</param>
     ''' <param name="xByteBufferSend">Buffer containing payload to send to F5E</param>
     ''' <param name="timeoutMS">Time to wait for response from the F5E (usually up to 1000ms)</param>
     ''' <param name="retries">Number of attempts to get a response from the F5E</param>
     ''' <returns></returns>
     ''' <remarks>The structure of the message response from the F5E consists of a number of bytes</remarks>
-    Private Function sendF5CommandPacket(ByVal retLen As Integer, ByVal maxLen As Integer, ByVal irq_code As MESSAGE_CODES,
+    Private Function sendF5CommandPacket(ByVal retLen As Integer, ByVal maxLen As Integer, ByVal messageCode As MESSAGE_CODES,
                                          ByRef xByteBufferRead() As Byte, ByVal xByteBufferSend() As Byte,
                                          ByVal timeoutMS As Integer, ByVal retries As Integer) As Boolean
 
@@ -3532,7 +3515,7 @@ Public Class Driver
         retry = retries
 
         'Wait until the F5E is ready to receive
-        Do While Not theInstance.GetCTS()
+        Do While Not theFTDIDriver.GetCTS()
             ' The CTS wait uses up the same deadline. If CTS stays low until the deadline passes,
             ' the loop below never runs and the call fails with the comms-error event without
             ' sending anything.
@@ -3550,22 +3533,22 @@ Public Class Driver
                 retry -= 1
                 ' Purging before each send drops any partial reply to the previous attempt, so
                 ' bytes from two attempts are never mixed in one read.
-                theInstance.PurgeIO(FTDI232Driver.PURGE.RX)
-                Me.sendF5Command(irq_code, xByteBufferSend)
+                theFTDIDriver.PurgeIO(FTDI232Driver.PURGE.RX)
+                Me.sendF5Command(messageCode, xByteBufferSend)
             End If
 
             'Wait for the expected number of bytes to arrive
-            Do While theInstance.NumInBytes < retLen AndAlso DateTime.Now < timeout
+            Do While theFTDIDriver.NumInBytes < retLen AndAlso DateTime.Now < timeout
                 ' Waits for the full reply length rather than the first byte. A reply shorter than
                 ' retLen counts as no reply.
                 System.Threading.Thread.Sleep(10)
             Loop
 
-            If theInstance.NumInBytes >= retLen Then
+            If theFTDIDriver.NumInBytes >= retLen Then
 
                 ' Reads everything queued. This can be more than retLen when stray or late bytes
                 ' arrived ahead of the reply.
-                numBytesIn = theInstance.ReadBytes(xByteBufferRawRead)
+                numBytesIn = theFTDIDriver.ReadBytes(xByteBufferRawRead)
 
                 ' A read no longer than maxLen is taken as exactly one reply starting at offset 0.
                 ' Only its ACK is checked here, not the echoed command code.
@@ -3580,7 +3563,7 @@ Public Class Driver
                     ' code at position 5 gives idx 4, and bytes 4 to 7 become the reply.
                     idx = 0
                     Do While idx + retLen <= numBytesIn
-                        If xByteBufferRawRead(idx + 1) = CInt(irq_code) Then
+                        If xByteBufferRawRead(idx + 1) = CInt(messageCode) Then
                             retOK = True
                             Exit Do
                         Else

@@ -185,7 +185,6 @@ Public Class Driver
         'the FTDI object logs the number of open devices
         FTDevNumbers.Add(mUsbSerialNumber)
 
-        retval = False
         retval = m_ftdiD2XX.Open(mUsbSerialNumber, FTDI232Driver.DEVICE_INFO.SERIAL_NUMBER)
 
         retval = retval And m_ftdiD2XX.SetBaudRate(baud)
@@ -271,7 +270,7 @@ Public Class Driver
             If (data.Contains(SWDownMess)) Then
                 m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.PURGE_TX)
 
-                Dim m_fwRetries As Boolean = False
+                Dim gotResponse As Boolean = False
                 Dim str As String = ""
 
                 ' This is set once the prompt is seen, whatever the outcome of the size
@@ -291,16 +290,15 @@ Public Class Driver
 
 
                     If withinLimits Then
-                        m_fwRetries = False
+                        gotResponse = False
                         str = ""
-                        While (Not m_fwRetries AndAlso DateTime.Now() < expiryTime)
+                        While (Not gotResponse AndAlso DateTime.Now() < expiryTime)
                             numBytesRead = m_ftdiD2XX.ReadBytes(aBuffIN)
                             If numBytesRead > 0 Then
                                 For l_idx As Integer = 0 To numBytesRead - 1
-                                    Dim l_chrVal As Char = ChrW(aBuffIN(l_idx))
-                                    str = str & l_chrVal
+                                    str = str & ChrW(aBuffIN(l_idx))
                                     If aBuffIN(l_idx) = &H3D Then
-                                        m_fwRetries = True
+                                        gotResponse = True
                                         Exit For
                                     End If
                                 Next
@@ -308,8 +306,8 @@ Public Class Driver
                         End While
 
                         ' No '=' before the deadline leaves the size message unanswered.
-                        withinLimits = m_fwRetries
-                        If m_fwRetries Then
+                        withinLimits = gotResponse
+                        If gotResponse Then
                             ' '+' and '_' are removed before the tail is compared, as in
                             ' CheckFWUpgradeResult and ProgramBytes.
                             str = str.Replace("+", "")
@@ -319,7 +317,7 @@ Public Class Driver
                             Dim l_chars() As Char = str.ToCharArray(l_Length - 4, 4)
 
                             ' Accepted only when the tail reads ACK, 0x00, ACK, '='.
-                            If AscW(l_chars(0)) = &H6 AndAlso AscW(l_chars(1)) = &H0 AndAlso AscW(l_chars(2)) = &H6 AndAlso AscW(l_chars(3)) = &H3D Then
+                            If AscW(l_chars(0)) = ACK AndAlso AscW(l_chars(1)) = &H0 AndAlso AscW(l_chars(2)) = ACK AndAlso AscW(l_chars(3)) = &H3D Then
                                 withinLimits = True
                             Else
                                 withinLimits = False
@@ -360,14 +358,13 @@ Public Class Driver
     Public Function CheckFWUpgradeResult(ByVal timeoutMS As Integer) As FW_LOAD_ERRORS
         Dim expiryTime As DateTime
         Dim withinLimits As Boolean
-        Dim aBuffIN(999) As Byte, numBytesRead As UInteger, startTime As DateTime
+        Dim aBuffIN(999) As Byte, numBytesRead As UInteger
         Dim i As Integer
         Dim iError As Integer
         Dim retVal As FW_LOAD_ERRORS = FW_LOAD_ERRORS.ERROR_UNKNOWN
         Dim chars() As Char
         Dim data As String
 
-        startTime = DateTime.Now()
         expiryTime = DateTime.Now().AddMilliseconds(timeoutMS)
         withinLimits = False
 
@@ -392,7 +389,7 @@ Public Class Driver
             i = data.Length
             chars = data.ToCharArray(i - 6, 6)
             ' A success report ends ESC ESC ACK ACK ESC '-'.
-            If (AscW(chars(0)) = ESC AndAlso AscW(chars(1)) = ESC AndAlso AscW(chars(2)) = &H6 AndAlso AscW(chars(3)) = &H6 AndAlso AscW(chars(4)) = ESC AndAlso chars(5) = "-"c) Then
+            If (AscW(chars(0)) = ESC AndAlso AscW(chars(1)) = ESC AndAlso AscW(chars(2)) = ACK AndAlso AscW(chars(3)) = ACK AndAlso AscW(chars(4)) = ESC AndAlso chars(5) = "-"c) Then
                 retVal = FW_LOAD_ERRORS.ERROR_OK
             ElseIf AscW(chars(0)) = ESC AndAlso AscW(chars(1)) = ESC AndAlso AscW(chars(2)) = NAK AndAlso AscW(chars(4)) = ESC AndAlso chars(5) = "-"c Then
                 iError = AscW(chars(3)) - &H30
@@ -417,14 +414,13 @@ Public Class Driver
         Dim aBuffIN(499) As Byte, numBytesRead As UInteger
         Dim expiryTime As DateTime = DateTime.Now.AddMilliseconds(timeoutMS)
         Dim lineReceived As Boolean
-        Dim l_numBytesin As Integer
-        ' serialNumber holds the text of the block, and the unit's echo is compared against
-        ' it.
-        Dim serialNumber As String = System.Text.Encoding.UTF8.GetString(bytes, 0, numBytes)
+        Dim i As Integer
+        ' The unit's echo is compared against the text of the block.
+        Dim blockText As String = System.Text.Encoding.UTF8.GetString(bytes, 0, numBytes)
         Dim data As String
 
 
-        serialNumber = serialNumber.TrimEnd(New Char() {CType(vbNullChar, Char)})
+        blockText = blockText.TrimEnd(New Char() {CType(vbNullChar, Char)})
 
         withinLimits = False
         If ((m_ftdiD2XX.IsOpen()) AndAlso Not (bytes Is Nothing)) Then
@@ -454,9 +450,9 @@ Public Class Driver
                             If m_ftdiD2XX.NumInBytes() > 0 Then
                                 numBytesRead = m_ftdiD2XX.ReadBytes(aBuffIN)
                                 If numBytesRead > 0 Then
-                                    For l_numBytesin = 0 To numBytesRead - 1
-                                        data = data & ChrW(aBuffIN(l_numBytesin))
-                                        If aBuffIN(l_numBytesin) = &HA Then
+                                    For i = 0 To numBytesRead - 1
+                                        data = data & ChrW(aBuffIN(i))
+                                        If aBuffIN(i) = &HA Then
                                             lineReceived = True
                                             Exit While
                                         End If
@@ -471,7 +467,7 @@ Public Class Driver
                             data = data.Replace("_", "")
                         End If
 
-                        If Not data = serialNumber Then
+                        If Not data = blockText Then
                             withinLimits = False
                         End If
                     End If
@@ -524,7 +520,7 @@ Public Class Driver
 
         bRet = False
         For i As Integer = 0 To 46
-            buf(i) = CType(&H0, Byte)
+            buf(i) = 0
         Next
 
         buf(0) = CType(font, Byte)
@@ -538,8 +534,7 @@ Public Class Driver
             text = text.Substring(0, 40)
         End If
         For i As Integer = 0 To text.Length - 1
-            Dim charVal As Char = text.Chars(i)
-            buf(i + 6) = CType(AscW(charVal), Byte)
+            buf(i + 6) = CType(AscW(text.Chars(i)), Byte)
         Next
 
         If (WriteAndRead(2, 2, F4500_DRIVER_COMMANDS.CMD_SET_PC_TEXT, bufRx, buf, 1000, 3)) Then
@@ -1326,8 +1321,7 @@ Public Class Driver
             ' inside the 61-byte reply (last index 60).
             l_NumChars = Math.Min(l_NumChars, 21)
             For i As Integer = 0 To l_NumChars - 1
-                Dim charVal As Char = ChrW(bufRx(pos + i))
-                Location = Location & charVal
+                Location = Location & ChrW(bufRx(pos + i))
             Next
 
             bRet = True
@@ -1418,7 +1412,7 @@ Public Class Driver
 
         bRet = False
         For i As Integer = 0 To 100
-            bufTx(i) = CType(&H0, Byte)
+            bufTx(i) = 0
         Next
 
         bufTx(0) = CType(numBytes And &HFF, Byte)
@@ -1428,8 +1422,8 @@ Public Class Driver
 
         If (WriteAndRead(2, 2, F4500_DRIVER_COMMANDS.CMD_LOGO_CONTINUE_WRITE, bufRx, bufTx, 1000, 3)) Then
             ' WriteAndRead checks only the ACK on a short reply, so this also requires the
-            ' second byte to be this command's own code, 0x20.
-            If (bufRx(0) = &H6 AndAlso bufRx(1) = &H20) Then
+            ' second byte to be this command's own code.
+            If (bufRx(0) = ACK AndAlso bufRx(1) = F4500_DRIVER_COMMANDS.CMD_LOGO_CONTINUE_WRITE) Then
                 bRet = True
             End If
         End If
@@ -1468,12 +1462,11 @@ Public Class Driver
 
         System.Threading.Thread.Sleep(100)
 
-        bRet = m_ftdiD2XX.SetBaudRate(FTDI232Driver.BAUD_RATE.BAUD_115200)
+        m_ftdiD2XX.SetBaudRate(FTDI232Driver.BAUD_RATE.BAUD_115200)
 
         'send error correctable garbage to get the PIC to return a shut it down cleanly
-        bRet = False
         For index As Integer = 0 To 1004
-            bufTx(index) = &H1B
+            bufTx(index) = ESC
         Next
         ' The last display packet's ACK is still unread, so incoming data is cleared first.
         m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.RX)
@@ -1490,7 +1483,7 @@ Public Class Driver
             ReDim bufIn(m_ftdiD2XX.NumInBytes() - 1)
             numInInt = CType(m_ftdiD2XX.ReadBytes(bufIn), Integer)
             If (numInInt >= 3) Then
-                If (bufIn(0) = &H6 AndAlso bufIn(1) = &H1B AndAlso bufIn(2) = &H6) Then
+                If (bufIn(0) = ACK AndAlso bufIn(1) = ESC AndAlso bufIn(2) = ACK) Then
                     Console.Write("ok" & vbCrLf)
                     bRet = True
                 End If
@@ -1675,12 +1668,12 @@ Public Class Driver
         RTCCCalSet = bRet
     End Function
 
-    Private Function ReturnFTDIDeviceDescription(ByVal devNum As UInteger) As String
+    Private Function ReturnFTDIDeviceSerial(ByVal devNum As UInteger) As String
         If (devNum >= FTDevNames.Count()) Then
             RaiseException()
         End If
 
-        ReturnFTDIDeviceDescription = CType(FTDevNames.Item(devNum), String)
+        ReturnFTDIDeviceSerial = CType(FTDevNames.Item(devNum), String)
     End Function
 
     ''' <summary>
@@ -1688,7 +1681,7 @@ Public Class Driver
     ''' that is the sum of all the preceding bytes. For example, CMD_SET_PC_CONTROL (6) with no
     ''' payload goes out as 1B 06 21. A buf of Nothing sends the three-byte form.
     ''' </summary>
-    Private Function WriteCommandWithNoArgs(ByVal commandID As F4500_DRIVER_COMMANDS, ByRef buf As Byte()) As Boolean
+    Private Function WriteCommand(ByVal commandID As F4500_DRIVER_COMMANDS, ByRef buf As Byte()) As Boolean
         Dim bRet As Boolean
         Dim buffer As Byte()
         Dim num As Integer
@@ -1721,7 +1714,7 @@ Public Class Driver
             bRet = m_ftdiD2XX.WriteBytes(buffer, buffer.Length)
         End If
 
-        WriteCommandWithNoArgs = bRet
+        WriteCommand = bRet
     End Function
 
     Private Function FTDIOpened() As Boolean
@@ -1751,16 +1744,15 @@ Public Class Driver
         Dim i As UInteger
         Dim devname As String
 
-        rc = Seldevio.FTDI232.FTDI232Driver.FT_STATUS.FT_OTHER_ERROR
-        rc = Seldevio.FTDI232.FTDI232Driver.NumberOfDevices(i)
-        If ((rc = Seldevio.FTDI232.FTDI232Driver.FT_STATUS.FT_OK) AndAlso (i > 0)) Then
+        rc = FTDI232Driver.NumberOfDevices(i)
+        If ((rc = FTDI232Driver.FT_STATUS.FT_OK) AndAlso (i > 0)) Then
             Dim idx As Short = 0
             While (idx < i)
 
-                rc = Seldevio.FTDI232.FTDI232Driver.DeviceInfo(CUInt(idx), devname, FTDI232Driver.DEVICE_INFO.DESCRIPTION)
-                If ((rc = Seldevio.FTDI232.FTDI232Driver.FT_STATUS.FT_OK) AndAlso (devname = FTDESCRIPTION_STRING)) Then
-                    rc = Seldevio.FTDI232.FTDI232Driver.DeviceInfo(CUInt(idx), devname, FTDI232Driver.DEVICE_INFO.SERIAL_NUMBER)
-                    If (rc = Seldevio.FTDI232.FTDI232Driver.FT_STATUS.FT_OK AndAlso FTDevNumbers.Contains(devname) = False) Then
+                rc = FTDI232Driver.DeviceInfo(CUInt(idx), devname, FTDI232Driver.DEVICE_INFO.DESCRIPTION)
+                If ((rc = FTDI232Driver.FT_STATUS.FT_OK) AndAlso (devname = FTDESCRIPTION_STRING)) Then
+                    rc = FTDI232Driver.DeviceInfo(CUInt(idx), devname, FTDI232Driver.DEVICE_INFO.SERIAL_NUMBER)
+                    If (rc = FTDI232Driver.FT_STATUS.FT_OK AndAlso FTDevNumbers.Contains(devname) = False) Then
                         FTDevNames.Add(devname)
                     End If
                 End If
@@ -1809,7 +1801,7 @@ Public Class Driver
             If (retriesRemaining >= 0) Then
                 retriesRemaining = retriesRemaining - 1
                 m_ftdiD2XX.PurgeIO(FTDI232Driver.PURGE.PURGE_TX)
-                WriteCommandWithNoArgs(rqst, bufTx)
+                WriteCommand(rqst, bufTx)
             End If
 
             'now read the output from the ftdi when available within the expiry time

@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' Calbevio's jobs (shared/JOBS.md P1-P7) through the program's own classes as MainForm joins them.
+' Calbevio's jobs through the program's own classes as MainForm joins them.
 Public Class CalbevioTests
 
     Private Shared ReadOnly DefaultUnits As String = Path.Combine(Path.GetDirectoryName(GetType(Seldevio.FTDI232.FTDI232Driver).Assembly.Location), "units.txt")

@@ -1,6 +1,6 @@
 Imports Seldevio.Calbevio.F4500
 
-' The F4500 driver's jobs (shared/JOBS.md D1-D15) through its public calls and a stand-in unit.
+' The F4500 driver's jobs through its public calls and a stand-in unit.
 Public Class F4500DriverTests
 
     <Fact>

@@ -1,6 +1,6 @@
 Imports Seldevio.Calbevio.F5E
 
-' The F5E driver's jobs (shared/JOBS.md D1-D15) through its public calls and a stand-in unit.
+' The F5E driver's jobs through its public calls and a stand-in unit.
 Public Class F5EDriverTests
 
     Private Const Config As String = "01 02 01 07 00 78 00 1E 00 1E 00 08 05 20 03 20 07 08 01 00 01 00 01 01 01 4F 69 6C 00 00 00 00 00 00 00 00 6D 67 00 00 00 00 00 64 00 00 01 00 32 00 00 00 01 00 02 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 05 01 F4 00 DC 00 C8 00 19 2D 00 05 2D 00 28 03 0F"

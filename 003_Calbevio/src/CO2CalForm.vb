@@ -210,33 +210,33 @@ Partial Public Class CO2CalForm
     End Sub
 
     ''' <summary>
-    ''' Returns the value the driver places in cellPressure; all other outputs are discarded.
+    ''' Returns the CO2 reading; all other outputs are discarded.
     ''' </summary>
     Private Function mGetCO2Reading() As Integer
 
-        Dim mCO2Status As Integer = 0
+        Dim batteryPercent As Integer = 0
 
-        Dim cellStatus As Integer = 0
+        Dim airTemp As Integer = 0
 
-        Dim errorPWM As Integer = 0
-        Dim mErrorT1 As Single = 0.0
-        Dim mErrorT2 As Single = 0.0
-        Dim mErrorT3 As Single = 0.0
-        Dim cellPressure As Integer = 0
-        Dim gasPressure As Integer = 0
-        Dim gasDuration As Single = 0.0
-        Dim isGasDurationValid As Boolean = False
+        Dim ambientTemp As Integer = 0
+        Dim oxygen As Single = 0.0
+        Dim pressure As Single = 0.0
+        Dim co As Single = 0.0
+        Dim co2 As Integer = 0
+        Dim flow As Integer = 0
+        Dim dewpoint As Single = 0.0
+        Dim gas As Boolean = False
 
-        Dim D1H As Integer = 0
-        Dim D1L As Integer = 0
-        Dim unitFiltered As Boolean = False
-        Dim Battery As Single = 0.0
+        Dim extOil As Integer = 0
+        Dim extFlow As Integer = 0
+        Dim onBattery As Boolean = False
+        Dim rawDewpoint As Single = 0.0
 
-        mF6000Driver.ReadSensorValues(unitFiltered, mCO2Status, cellStatus, errorPWM, mErrorT1, mErrorT2, mErrorT3, _
-                                      cellPressure, gasPressure, gasDuration, isGasDurationValid, D1H, D1L, _
-                                      Battery)
+        mF6000Driver.ReadSensorValues(onBattery, batteryPercent, airTemp, ambientTemp, oxygen, pressure, co, _
+                                      co2, flow, dewpoint, gas, extOil, extFlow, _
+                                      rawDewpoint)
 
-        Return cellPressure
+        Return co2
 
     End Function
 
@@ -356,7 +356,7 @@ Partial Public Class CO2CalForm
                         mFWVersion = ver
 
                         'the version is sent as xxyy, so divide by 100 to get xx.yy
-                        mFWVersion = CSng(mFWVersion / 100)
+                        mFWVersion = mFWVersion / 100
 
                         ' communication is working, show the readings and instructions
 
@@ -414,33 +414,33 @@ Partial Public Class CO2CalForm
 
     Private Function mCalCo2Start() As Boolean
 
-        Dim mCO2Status As Integer = 0
+        Dim batteryPercent As Integer = 0
 
-        Dim cellStatus As Integer = 0
+        Dim airTemp As Integer = 0
 
-        Dim errorPWM As Integer = 0
-        Dim mErrorT1 As Single = 0.0
-        Dim mErrorT2 As Single = 0.0
-        Dim mErrorT3 As Single = 0.0
-        Dim cellPressure As Integer = 0
-        Dim gasPressure As Integer = 0
-        Dim gasDuration As Single = 0.0
-        Dim isGasDurationValid As Boolean = False
+        Dim ambientTemp As Integer = 0
+        Dim oxygen As Single = 0.0
+        Dim pressure As Single = 0.0
+        Dim co As Single = 0.0
+        Dim co2 As Integer = 0
+        Dim flow As Integer = 0
+        Dim dewpoint As Single = 0.0
+        Dim gas As Boolean = False
 
-        Dim D1H As Integer = 0
-        Dim D1L As Integer = 0
-        Dim unitFiltered As Boolean = False
-        Dim Battery As Single = 0.0
+        Dim extOil As Integer = 0
+        Dim extFlow As Integer = 0
+        Dim onBattery As Boolean = False
+        Dim rawDewpoint As Single = 0.0
 
-        mF6000Driver.ReadSensorValues(unitFiltered, mCO2Status, cellStatus, errorPWM, mErrorT1, mErrorT2, mErrorT3, _
-                                       cellPressure, gasPressure, gasDuration, isGasDurationValid, D1H, D1L, _
-                                       Battery)
+        mF6000Driver.ReadSensorValues(onBattery, batteryPercent, airTemp, ambientTemp, oxygen, pressure, co, _
+                                       co2, flow, dewpoint, gas, extOil, extFlow, _
+                                       rawDewpoint)
 
-        lblGasPressureValue.Text = mErrorT2.ToString("0.0") + " bar"
+        lblGasPressureValue.Text = pressure.ToString("0.0") + " bar"
 
         ' Pressure counts as good only strictly between 0.4 and 10 bar. Each good call adds one to
         ' the gas duration seconds held in lblGasDurationTime, since this runs once per tick.
-        If mErrorT2 > mTransducerDifference AndAlso mErrorT2 < mPressureAbort Then
+        If pressure > mTransducerDifference AndAlso pressure < mPressureAbort Then
 
             lblGasDurationTime.Text = (Integer.Parse(lblGasDurationTime.Text) + 1).ToString()
             Return True

@@ -65,7 +65,7 @@ Public Structure TestData
     End Sub
 
     Public Sub Create(ByVal f4500 As Boolean)
-        Dim m_FileStreamForInternalLogo As System.IO.Stream = Nothing
+        Dim internalLogoStream As System.IO.Stream = Nothing
         If f4500 Then
             'On F4500 - read data tables to find date of last calibration, and serial number
             m_TestCalDate = ltd4500Driver.GetCalDate()
@@ -73,7 +73,7 @@ Public Structure TestData
             m_TypeOfDevice = ENUM_TYPE_OF_DEVICE.F4500
             m_F4500DeviceType = CType(ltd4500Driver.ReadModelNumber(), ENUM_F4500_DEVICE_TYPE)
             m_F6000DeviceType = ENUM_F6000_DEVICE_TYPE.Unused
-            m_FileStreamForInternalLogo = ltd4500Driver.GetCertificateLogoAsStream()
+            internalLogoStream = ltd4500Driver.GetCertificateLogoAsStream()
         Else
             'On F6000 - read data tables to find date of last calibration, and serial number
             m_TestCalDate = ltd6000Driver.GetCalDate()
@@ -81,11 +81,11 @@ Public Structure TestData
             m_TypeOfDevice = ENUM_TYPE_OF_DEVICE.F6000
             m_F6000DeviceType = ENUM_F6000_DEVICE_TYPE.F6000
             m_F4500DeviceType = ENUM_F4500_DEVICE_TYPE.Unused
-            m_FileStreamForInternalLogo = ltd6000Driver.GetCertificateLogoAsStream()
+            internalLogoStream = ltd6000Driver.GetCertificateLogoAsStream()
         End If
 
         'create the bitmap logo/image
-        m_ImportedFileLogo = ImageFromStream(m_FileStreamForInternalLogo)
+        m_ImportedFileLogo = ImageFromStream(internalLogoStream)
     End Sub
 
     'raw file import from the device, or processed file import
@@ -649,13 +649,13 @@ Public Structure TestData
 
                         testPoint += 9
                     Else
-                        m_F4500ExtraLocation = ConvertStringFromXML(reader.ReadLine())
+                        m_F4500ExtraLocation = ConvertStringFromFile(reader.ReadLine())
                         testPoint += 1
 
-                        m_F4500Name = ConvertStringFromXML(reader.ReadLine())
+                        m_F4500Name = ConvertStringFromFile(reader.ReadLine())
                         testPoint += 1
 
-                        m_F4500Address = ConvertStringFromXML(reader.ReadLine())
+                        m_F4500Address = ConvertStringFromFile(reader.ReadLine())
                         testPoint += 1
 
                         m_FlowRatePassFail = UInt16.Parse(reader.ReadLine())
@@ -825,21 +825,21 @@ Public Structure TestData
             Dim writer As System.IO.TextWriter
             Dim scaledValue As Single
             Dim scaledShort As UInt16
-            Dim Type_Of_Device As String
+            Dim fileExtension As String
 
             If f6000 Then
-                Type_Of_Device = "f6c"
+                fileExtension = "f6c"
             ElseIf f4500 Then
-                Type_Of_Device = "f5c"
+                fileExtension = "f5c"
             Else
-                Type_Of_Device = "f4c"
+                fileExtension = "f4c"
             End If
 
             Dim dateString, valueString As String
             Dim signedValue As Short
 
             If path <> "" Then
-                fileName = path & "\" & fileName & "." & Type_Of_Device
+                fileName = path & "\" & fileName & "." & fileExtension
             End If
 
             If System.IO.File.Exists(fileName) Then
@@ -1008,9 +1008,9 @@ Public Structure TestData
                 writer.WriteLine(m_ChecksumCurrent.ToString("000"))
 
                 'processed file data
-                writer.WriteLine(ConvertStringForXML(m_F4500ExtraLocation))
-                writer.WriteLine(ConvertStringForXML(m_F4500Name))
-                writer.WriteLine(ConvertStringForXML(m_F4500Address))
+                writer.WriteLine(ConvertStringForFile(m_F4500ExtraLocation))
+                writer.WriteLine(ConvertStringForFile(m_F4500Name))
+                writer.WriteLine(ConvertStringForFile(m_F4500Address))
                 writer.WriteLine(m_FlowRatePassFail.ToString("0"))
                 writer.WriteLine(m_PressurePassFail.ToString("0"))
 
@@ -1053,13 +1053,13 @@ Public Structure TestData
         Return success
     End Function
 
-    Private Function ConvertStringForXML(ByVal readFromFileString As String) As String
+    Private Function ConvertStringForFile(ByVal readFromFileString As String) As String
         readFromFileString = readFromFileString.Replace(", ", Microsoft.VisualBasic.ChrW(92))
         readFromFileString = readFromFileString.Replace(Microsoft.VisualBasic.ChrW(186), "Degree")
         Return readFromFileString
     End Function
 
-    Private Function ConvertStringFromXML(ByVal readFromFileString As String) As String
+    Private Function ConvertStringFromFile(ByVal readFromFileString As String) As String
         readFromFileString = readFromFileString.Replace(Microsoft.VisualBasic.ChrW(92), ", ")
         readFromFileString = readFromFileString.Replace("Degree", Microsoft.VisualBasic.ChrW(186))
         Return readFromFileString
@@ -1086,17 +1086,17 @@ Public Structure TestData
         Dim x, y As Integer
         Dim readData, returningData, temp As Byte()
         Dim returnBitmap As Drawing.Bitmap
-        Dim bitmapFromDiskStream As System.IO.Stream
+        Dim bitmapStream As System.IO.Stream
 
         Using reader As New System.IO.BinaryReader(binaryStream, System.Text.Encoding.ASCII)
 
             'First get the image from the resources
             returnBitmap = Properties.Resources.logo
-            bitmapFromDiskStream = New System.IO.MemoryStream()
+            bitmapStream = New System.IO.MemoryStream()
 
-            returnBitmap.Save(bitmapFromDiskStream, System.Drawing.Imaging.ImageFormat.Bmp)
+            returnBitmap.Save(bitmapStream, System.Drawing.Imaging.ImageFormat.Bmp)
 
-            bitmapFromDiskStream.Position = 0
+            bitmapStream.Position = 0
 
             Try
                 'Now get the logo from the stream
@@ -1137,11 +1137,11 @@ Public Structure TestData
                 Next
 
                 'bring back image
-                bitmapFromDiskStream.Position = 62    'skip bitmap header
-                bitmapFromDiskStream.Write(returningData, 0, 1440)
+                bitmapStream.Position = 62    'skip bitmap header
+                bitmapStream.Write(returningData, 0, 1440)
 
-                bitmapFromDiskStream.Position = 0
-                returnBitmap = New Drawing.Bitmap(bitmapFromDiskStream)
+                bitmapStream.Position = 0
+                returnBitmap = New Drawing.Bitmap(bitmapStream)
             Catch ex As System.IO.EndOfStreamException
                 'EOF reached - the logo stays as the resource logo
             End Try

@@ -2920,9 +2920,9 @@ Public Class Driver
                                       ByVal skt2_lower_limit As Integer, ByVal skt2_beep_on_error As Boolean, ByVal skt2_alarm_on_error As Boolean,
                                       ByVal co_max As Integer, ByVal co2_max As Integer, ByVal o2_max As Integer, ByVal o2_min As Integer, ByVal h2o_max As Integer, ByVal dew_max As Integer, ByVal dew_min As Integer, ByVal flags As Byte, ByVal warn_pressure_secs As Integer) As Boolean
 
-        Dim xByteBufferRead(3) As Byte     'Response
+        Dim xByteBufferRead3(3) As Byte     'Response
         Dim length As Integer = 0
-        Dim xByteBufferWrite() As Byte     'Write buffer array
+        Dim xByteBufferWrite2() As Byte     'Write buffer array
         Dim idx As Integer
         Dim charNum As Integer
 
@@ -2935,162 +2935,162 @@ Public Class Driver
             length = 98
         End If
 
-        ReDim xByteBufferWrite(length - 1)
+        ReDim xByteBufferWrite2(length - 1)
         idx = 0
-        xByteBufferWrite(idx) = CType(standard, Byte) : idx += 1
-        If warn_mains_fail Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        xByteBufferWrite2(idx) = CType(standard, Byte) : idx += 1
+        If warn_mains_fail Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
         ' Only the low 8 bits go out: 300 is sent as 44.
-        xByteBufferWrite(idx) = CType(alarm_holdoff And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((dim_after >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(dim_after And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((seconds_commission_delay >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(seconds_commission_delay And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((minutes_per_reading >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(minutes_per_reading And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(alarm_holdoff And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((dim_after >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(dim_after And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((seconds_commission_delay >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(seconds_commission_delay And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((minutes_per_reading >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(minutes_per_reading And &HFF, Byte) : idx += 1
 
-        xByteBufferWrite(idx) = CType((minutes_per_reminder >> 24) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((minutes_per_reminder >> 16) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((minutes_per_reminder >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(minutes_per_reminder And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((minutes_per_reminder >> 24) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((minutes_per_reminder >> 16) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((minutes_per_reminder >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(minutes_per_reminder And &HFF, Byte) : idx += 1
 
-        xByteBufferWrite(idx) = CType((work_day_start >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(work_day_start And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((work_day_end >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(work_day_end And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((work_day_start >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(work_day_start And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((work_day_end >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(work_day_end And &HFF, Byte) : idx += 1
 
-        If warn_anytime Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If warn_anytime Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        If remind_anytime Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If remind_anytime Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        If beep_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If beep_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        If alarm_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If alarm_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        If show_dewpoint_not_h2o Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If show_dewpoint_not_h2o Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        If show_dewpoint_at_pressure Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If show_dewpoint_at_pressure Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
 
         'Skt1
-        If skt1_used Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If skt1_used Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
         ' Each character keeps only its low byte. Names must be at most 11 characters and units at
         ' most 6; longer strings push every later field out of place.
         For charNum = 0 To skt1_name.Length - 1
-            xByteBufferWrite(idx) = CType(AscW(skt1_name(charNum)) And &HFF, Byte)
+            xByteBufferWrite2(idx) = CType(AscW(skt1_name(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
         ' NUL padding to the fixed width; ReadOnlineConfig ends the string at the first NUL.
         For charNum = skt1_name.Length To 11 - 1
-            xByteBufferWrite(idx) = 0     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
 
         For charNum = 0 To skt1_units.Length - 1
-            xByteBufferWrite(idx) = CType(AscW(skt1_units(charNum)) And &HFF, Byte)
+            xByteBufferWrite2(idx) = CType(AscW(skt1_units(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
         For charNum = skt1_units.Length To 6 - 1
-            xByteBufferWrite(idx) = 0     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
-        xByteBufferWrite(idx) = CType((skt1_max >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt1_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((skt1_min >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt1_min And &HFF, Byte) : idx += 1
-        If skt1_test_upper Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        xByteBufferWrite2(idx) = CType((skt1_max >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt1_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((skt1_min >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt1_min And &HFF, Byte) : idx += 1
+        If skt1_test_upper Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        xByteBufferWrite(idx) = CType((skt1_upper_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt1_upper_limit And &HFF, Byte) : idx += 1
-        If skt1_test_lower Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        xByteBufferWrite2(idx) = CType((skt1_upper_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt1_upper_limit And &HFF, Byte) : idx += 1
+        If skt1_test_lower Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        xByteBufferWrite(idx) = CType((skt1_lower_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt1_lower_limit And &HFF, Byte) : idx += 1
-        If skt1_beep_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        xByteBufferWrite2(idx) = CType((skt1_lower_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt1_lower_limit And &HFF, Byte) : idx += 1
+        If skt1_beep_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        If skt1_alarm_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If skt1_alarm_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
         'Set to 2 as far as possible.  0 = no decimals.
-        xByteBufferWrite(idx) = CType(skt1_num_decimals, Byte)
+        xByteBufferWrite2(idx) = CType(skt1_num_decimals, Byte)
         idx += 1
 
         'Skt2
-        If skt2_used Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If skt2_used Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
         For charNum = 0 To skt2_name.Length - 1
-            xByteBufferWrite(idx) = CType(AscW(skt2_name(charNum)) And &HFF, Byte)
+            xByteBufferWrite2(idx) = CType(AscW(skt2_name(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
         For charNum = skt2_name.Length To 11 - 1
-            xByteBufferWrite(idx) = 0     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
 
         For charNum = 0 To skt2_units.Length - 1
-            xByteBufferWrite(idx) = CType(AscW(skt2_units(charNum)) And &HFF, Byte)
+            xByteBufferWrite2(idx) = CType(AscW(skt2_units(charNum)) And &HFF, Byte)
             idx += 1
         Next
 
         For charNum = skt2_units.Length To 6 - 1
-            xByteBufferWrite(idx) = 0     'Null = string end
+            xByteBufferWrite2(idx) = 0     'Null = string end
             idx += 1
         Next
 
-        xByteBufferWrite(idx) = CType((skt2_max >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt2_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((skt2_min >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt2_min And &HFF, Byte) : idx += 1
-        If skt2_test_upper Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        xByteBufferWrite2(idx) = CType((skt2_max >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt2_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((skt2_min >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt2_min And &HFF, Byte) : idx += 1
+        If skt2_test_upper Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        xByteBufferWrite(idx) = CType((skt2_upper_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt2_upper_limit And &HFF, Byte) : idx += 1
-        If skt2_test_lower Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        xByteBufferWrite2(idx) = CType((skt2_upper_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt2_upper_limit And &HFF, Byte) : idx += 1
+        If skt2_test_lower Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        xByteBufferWrite(idx) = CType((skt2_lower_limit >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(skt2_lower_limit And &HFF, Byte) : idx += 1
-        If skt2_beep_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        xByteBufferWrite2(idx) = CType((skt2_lower_limit >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(skt2_lower_limit And &HFF, Byte) : idx += 1
+        If skt2_beep_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
-        If skt2_alarm_on_error Then xByteBufferWrite(idx) = 1 Else xByteBufferWrite(idx) = 0
+        If skt2_alarm_on_error Then xByteBufferWrite2(idx) = 1 Else xByteBufferWrite2(idx) = 0
         idx += 1
         'Set to 2 as far as possible.  0 = no decimals.
-        xByteBufferWrite(idx) = CType(skt2_num_decimals, Byte)
+        xByteBufferWrite2(idx) = CType(skt2_num_decimals, Byte)
         idx += 1
 
         ' One byte, so values above 255 wrap.
-        xByteBufferWrite(idx) = CType(co_max And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite(idx) = CType((co2_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 4 digits
-        xByteBufferWrite(idx) = CType(co2_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((o2_max >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite(idx) = CType(o2_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((o2_min >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite(idx) = CType(o2_min And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((h2o_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
-        xByteBufferWrite(idx) = CType(h2o_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(co_max And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite2(idx) = CType((co2_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 4 digits
+        xByteBufferWrite2(idx) = CType(co2_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((o2_max >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite2(idx) = CType(o2_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((o2_min >> 8) And &HFF, Byte) : idx += 1     'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite2(idx) = CType(o2_min And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((h2o_max >> 8) And &HFF, Byte) : idx += 1    'Result boundary which produces a PASS -> Limited to 3 digits
+        xByteBufferWrite2(idx) = CType(h2o_max And &HFF, Byte) : idx += 1
         ' Negative limits go as 16-bit two's complement: -40 becomes FF D8.
-        xByteBufferWrite(idx) = CType((dew_max >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(dew_max And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType((dew_min >> 8) And &HFF, Byte) : idx += 1
-        xByteBufferWrite(idx) = CType(dew_min And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((dew_max >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(dew_max And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType((dew_min >> 8) And &HFF, Byte) : idx += 1
+        xByteBufferWrite2(idx) = CType(dew_min And &HFF, Byte) : idx += 1
 
         If f5ESWVersion >= 120 Then
             'Extra parameters for FW v1.20+
-            xByteBufferWrite(idx) = flags : idx += 1                       '1BYTE
+            xByteBufferWrite2(idx) = flags : idx += 1                       '1BYTE
             ' One byte; values above 255 wrap.
-            xByteBufferWrite(idx) = CType(warn_pressure_secs And &HFF, Byte) : idx += 1        '1 BYTE
+            xByteBufferWrite2(idx) = CType(warn_pressure_secs And &HFF, Byte) : idx += 1        '1 BYTE
         End If
 
-        Dim retOK As Boolean = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_ONLINE_OPTIONS_WRITE, xByteBufferRead, xByteBufferWrite, 1000, DEFAULT_RETRIES)
+        Dim retOK As Boolean = Me.sendF5CommandPacket(2, 2, MESSAGE_CODES.CMD_ONLINE_OPTIONS_WRITE, xByteBufferRead3, xByteBufferWrite2, 1000, DEFAULT_RETRIES)
 
         If retOK Then
             ' ACK followed by the code of CMD_ONLINE_OPTIONS_WRITE echoed back.
-            If xByteBufferRead(0) = ACK AndAlso xByteBufferRead(1) = MESSAGE_CODES.CMD_ONLINE_OPTIONS_WRITE Then
+            If xByteBufferRead3(0) = ACK AndAlso xByteBufferRead3(1) = MESSAGE_CODES.CMD_ONLINE_OPTIONS_WRITE Then
                 Return True
             Else
                 Return False
